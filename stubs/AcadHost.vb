@@ -7,13 +7,24 @@ Imports Microsoft.Win32
 Public Module AcadHost
     Const ProductKey As String = "SOFTWARE\Autodesk\AutoCAD\R17.2\ACAD-7000:409"
 
-    ''' <summary>acad.exe drawing-file COMMAND</summary>
+    ''' <summary>acad.exe drawing-file COMMAND, or acad.exe subassembly.dll Namespace.Class</summary>
     Public Function Main(ByVal args As String()) As Integer
         If args.Length < 2 Then
-            Console.Error.WriteLine("usage: acad.exe <drawing file> <COMMAND>")
+            Console.Error.WriteLine("usage: acad.exe <drawing file> <COMMAND> | acad.exe <subassembly dll> <class>")
             Return 2
         End If
+        If args(0).EndsWith(".dll", StringComparison.OrdinalIgnoreCase) Then Return RunSubassembly(args(0), args(1))
         Return Run(args(0), args(1))
+    End Function
+
+    ''' <summary>Loads a subassembly assembly and calls its class as a corridor does when it builds.</summary>
+    Public Function RunSubassembly(ByVal assemblyFile As String, ByVal className As String) As Integer
+        Dim t As Type = Assembly.LoadFrom(assemblyFile).GetType(className, True)
+        Dim subassembly As Object = Activator.CreateInstance(t, True)
+        For Each name As String In {"GetLogicalNames", "GetInputParameters", "GetOutputParameters", "Draw"}
+            t.GetMethod(name).Invoke(subassembly, Nothing)
+        Next
+        Return 0
     End Function
 
     ''' <summary>Loads the drawing and the plug-in, runs the command and saves what it drew.</summary>

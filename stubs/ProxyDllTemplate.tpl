@@ -1,18 +1,14 @@
 // Stand-in for ProxyDllTemplate.tpl, which the host's Subassembly Composer runtime installs beside the host executable (acad.exe).
-using System.Collections.Generic;
-
 namespace Autodesk.SubassemblyComposer.CivilRuntime
 {
-    // Each call the wrapper forwards is recorded, so a test can see it arrived.
+    // Each call the wrapper forwards is reported with the class, xaml name and version it was built with.
     public class %SubassemblyClassName_Proxy%
     {
-        public const string XamlFileName = "%XamlFileName_Proxy%";
-        public const string Version = "%Version_Proxy%";
-        public static List<string> Calls = new List<string>();
+        static void Report(string call) { System.Console.WriteLine("%SubassemblyClassName_Proxy% %XamlFileName_Proxy% %Version_Proxy% " + call); }
 
-        public void Draw() { Calls.Add("Draw"); }
-        public void GetLogicalNames() { Calls.Add("GetLogicalNames"); }
-        public void GetInputParameters() { Calls.Add("GetInputParameters"); }
-        public void GetOutputParameters() { Calls.Add("GetOutputParameters"); }
+        public void Draw() { Report("Draw"); }
+        public void GetLogicalNames() { Report("GetLogicalNames"); }
+        public void GetInputParameters() { Report("GetInputParameters"); }
+        public void GetOutputParameters() { Report("GetOutputParameters"); }
     }
 }

@@ -27,12 +27,20 @@ Public Class HostTests
         Assert.Empty(Messages)
     End Sub
 
-    <Fact>
-    Public Sub HelpButtonOpensTheHelpFileAtTheFormsTopic()
+    ' Each form has its own Help handler; the two Nota de Servico commands share one form.
+    <Theory>
+    <InlineData("HORIZONTAL", 5790)>
+    <InlineData("HORIZONTALCOMPLEMENTAR", 5790)>
+    <InlineData("HORIZONTALPORESTACA", 5742)>
+    <InlineData("VERTICAL", 5792)>
+    <InlineData("VERTICALPORESTACA", 5790)>
+    <InlineData("NOTADESERVICO", 5796)>
+    Public Sub HelpButtonOpensTheHelpFileAtTheFormsTopic(command As String, topic As Integer)
         Dim calls = IO.Path.Combine(Folder, "Help", "Civil3D2009.chm.calls")
         IO.File.Delete(calls)
-        RunCommand(NewDrawing(Drawing), "HORIZONTAL", Sub(f) Ctl(Of Button)(f, "HelpButton").PerformClick())
-        Assert.Equal({"15" & ControlChars.Tab & "5790"}, IO.File.ReadAllLines(calls))
+        RunCommand(NewDrawing(Drawing), command, Sub(f) Ctl(Of Button)(f, "HelpButton").PerformClick())
+        Assert.Equal({"15" & ControlChars.Tab & topic}, IO.File.ReadAllLines(calls))
+        Assert.Empty(Messages)
     End Sub
 
     <Fact>
@@ -51,6 +59,7 @@ Public Class HostTests
                       "executarAlinhamentoVertical", "executarVerticalEstaca", "executarNS", "executarNSCanal"},
                      tools.Cast(Of XmlElement).Select(Function(t) t.GetAttribute("macroname")).ToArray())
         Assert.All(tools.Cast(Of XmlElement), Sub(t) Assert.Equal(IO.Path.Combine(Folder, "C3DDLL.dll"), t.GetAttribute("executefile")))
+        Assert.All(tools.Cast(Of XmlElement), Sub(t) Assert.NotNull(GetType(Global.C3DDLL.C3DDLL.DLLC3DDLLCommands).GetMethod(t.GetAttribute("macroname"))))
         Assert.Contains("Menu Relatorios adicionado com sucesso. Reinicie o aplicativo", Messages)
     End Sub
 End Class
