@@ -32,15 +32,8 @@ Public Class HorizontalTests
     ''' <summary>Runs command on the drawing, choosing ranges as a user does, and returns the rows of
     ''' the named alignment's table in the saved report (from its column header on).</summary>
     Private Shared Function Run(ByVal command As String, ByVal report As String, ByVal name As String, Optional ByVal act As Action(Of Form) = Nothing) As String()()
-        Dim file = NewDrawing(Drawing)
-        RunCommand(file, command, Sub(f)
-                                      If act IsNot Nothing Then act(f)
-                                      Ctl(Of Button)(f, "ExecuteButton").PerformClick()
-                                  End Sub)
-        Dim rows = ReadReport(IO.Path.Combine(IO.Path.GetDirectoryName(file), report))
-        Dim first = Array.FindIndex(rows, Function(r) r(0) = "Alinhamento: " & name) + 2
-        Dim last = Array.FindIndex(rows, first, Function(r) r.All(Function(c) c = ""))
-        Return rows.Skip(first).Take(If(last < 0, rows.Length, last) - first).ToArray()
+        Dim rows = ExecuteReport(Drawing, command, report, act)
+        Return TableFrom(rows, Array.FindIndex(rows, Function(r) r(0) = "Alinhamento: " & name) + 2)
     End Function
 
     ''' <summary>Selects row index and types start and end stations into the form's boxes.</summary>

@@ -5,16 +5,6 @@ Imports C3DDLL.C3DDLL
 ''' template block NS_A4; what was drawn is read back from the drawing's .drawn.txt.
 ''' </summary>
 Public Class NotaDeServicoLayoutTests
-    Private Shared ReadOnly Example As String = FindExample()
-
-    Private Shared Function FindExample() As String
-        Dim d = IO.Path.GetDirectoryName(GetType(NotaDeServicoLayoutTests).Assembly.Location)
-        While Not IO.File.Exists(IO.Path.Combine(d, "examples", "exemplo.xml"))
-            d = IO.Path.GetDirectoryName(d)
-        End While
-        Return IO.Path.Combine(d, "examples", "exemplo.xml")
-    End Function
-
     ''' <summary>Runs the command with code Top, the range (Nothing: the baseline's) and template; the drawn lines (fields), or Nothing.</summary>
     Private Shared Function Run(ByVal xml As String, ByVal inicio As String, ByVal fim As String, Optional ByVal template As String = "NS_A4") As String()()
         Dim drawing = NewDrawing(xml)

@@ -5,27 +5,14 @@ Imports C3DDLL.C3DDLL
 ''' sections at the sample lines 20, 40, 60 and 100 of "Eixo 1".
 ''' </summary>
 Public Class NotaDeServicoTabelaTests
-    Private Shared ReadOnly Example As String = FindExample()
-
-    Private Shared Function FindExample() As String
-        Dim d = IO.Path.GetDirectoryName(GetType(NotaDeServicoTabelaTests).Assembly.Location)
-        While Not IO.File.Exists(IO.Path.Combine(d, "examples", "exemplo.xml"))
-            d = IO.Path.GetDirectoryName(d)
-        End While
-        Return IO.Path.Combine(d, "examples", "exemplo.xml")
-    End Function
-
     ''' <summary>Runs the command picking link code Top and the station range; the report's rows, or Nothing.</summary>
     Private Shared Function Run(ByVal xml As String, ByVal inicio As String, ByVal fim As String) As String()()
-        Dim drawing = NewDrawing(xml)
-        RunCommand(drawing, "NOTADESERVICOCANAL", Sub(f)
-                                                     Ctl(Of ComboBox)(f, "LinkCodeCombo").SelectedItem = "Top"
-                                                     Ctl(Of TextBox)(f, "StartStaEdit").Text = inicio
-                                                     Ctl(Of TextBox)(f, "EndStaEdit").Text = fim
-                                                     Ctl(Of Button)(f, "ExecuteButton").PerformClick()
-                                                 End Sub)
-        Dim report = IO.Path.Combine(IO.Path.GetDirectoryName(drawing), "RelNotaDeServico.xls")
-        Return If(IO.File.Exists(report), ReadReport(report), Nothing)
+        Return ExecuteReport(xml, "NOTADESERVICOCANAL", "RelNotaDeServico.xls",
+                             Sub(f)
+                                 Ctl(Of ComboBox)(f, "LinkCodeCombo").SelectedItem = "Top"
+                                 Ctl(Of TextBox)(f, "StartStaEdit").Text = inicio
+                                 Ctl(Of TextBox)(f, "EndStaEdit").Text = fim
+                             End Sub)
     End Function
 
     <Fact>

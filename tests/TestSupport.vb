@@ -76,8 +76,36 @@ Public Module TestSupport
         Return Double.Parse(p(0), Globalization.CultureInfo.InvariantCulture) * 20 + Double.Parse(p(1), Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    ''' <summary>The rows of a report the Excel stand-in saved (tab-separated text).</summary>
-    Public Function ReadReport(ByVal file As String) As String()()
+    ''' <summary>
+    ''' Runs COMMAND on a new drawing holding xml; act fills the form, then Executar is pressed. The
+    ''' rows of the report the Excel stand-in saved beside the drawing (tab-separated text), or
+    ''' Nothing when none was saved.
+    ''' </summary>
+    Public Function ExecuteReport(ByVal xml As String, ByVal command As String, ByVal report As String, ByVal act As Action(Of Form)) As String()()
+        Dim drawing = NewDrawing(xml)
+        RunCommand(drawing, command, Sub(f)
+                                         If act IsNot Nothing Then act(f)
+                                         Ctl(Of Button)(f, "ExecuteButton").PerformClick()
+                                     End Sub)
+        Dim file = IO.Path.Combine(IO.Path.GetDirectoryName(drawing), report)
+        If Not IO.File.Exists(file) Then Return Nothing
         Return IO.File.ReadAllLines(file).Select(Function(l) l.Split(ControlChars.Tab)).ToArray()
+    End Function
+
+    ''' <summary>The rows from first up to the next blank row, or to the end.</summary>
+    Public Function TableFrom(ByVal rows As String()(), ByVal first As Integer) As String()()
+        Dim last = Array.FindIndex(rows, first, Function(r) r.All(Function(c) c = ""))
+        Return rows.Skip(first).Take(If(last < 0, rows.Length, last) - first).ToArray()
+    End Function
+
+    ''' <summary>The example drawing, examples/exemplo.xml, found above the test folder.</summary>
+    Public ReadOnly Example As String = FindExample()
+
+    Private Function FindExample() As String
+        Dim d = IO.Path.GetDirectoryName(GetType(TestSupport).Assembly.Location)
+        While Not IO.File.Exists(IO.Path.Combine(d, "examples", "exemplo.xml"))
+            d = IO.Path.GetDirectoryName(d)
+        End While
+        Return IO.Path.Combine(d, "examples", "exemplo.xml")
     End Function
 End Module

@@ -47,15 +47,8 @@ Public Class VerticalTests
     ''' <summary>Runs command, acting on the form before Executar, and returns the rows of Greide's
     ''' table in the saved report, from below its column headers.</summary>
     Private Shared Function Run(ByVal command As String, ByVal report As String, ByVal headers As Integer, Optional ByVal act As Action(Of Form) = Nothing) As String()()
-        Dim file = NewDrawing(Drawing)
-        RunCommand(file, command, Sub(f)
-                                      If act IsNot Nothing Then act(f)
-                                      Ctl(Of Button)(f, "ExecuteButton").PerformClick()
-                                  End Sub)
-        Dim rows = ReadReport(IO.Path.Combine(IO.Path.GetDirectoryName(file), report))
-        Dim first = Array.FindIndex(rows, Function(r) r(0) = "Greide") + 1 + headers
-        Dim last = Array.FindIndex(rows, first, Function(r) r.All(Function(c) c = ""))
-        Return rows.Skip(first).Take(If(last < 0, rows.Length, last) - first).ToArray()
+        Dim rows = ExecuteReport(Drawing, command, report, act)
+        Return TableFrom(rows, Array.FindIndex(rows, Function(r) r(0) = "Greide") + 1 + headers)
     End Function
 
     ''' <summary>Types start and end stations into the boxes for the first profile, as a user does.</summary>
