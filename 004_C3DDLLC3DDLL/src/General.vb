@@ -191,7 +191,6 @@ Module General
         ' Opens a HTML file (report) in an Excel Worksheet
         Dim xlApp As Microsoft.Office.Interop.Excel.Application
         Dim xlBook As Microsoft.Office.Interop.Excel.Workbook
-        Dim excelAppId As Guid = New Guid("00024500-0000-0000-C000-000000000046")
         ' This starts a new Excel instance rather than using the default browser.
         xlApp = New Microsoft.Office.Interop.Excel.Application
         ' Excel stays visible and the workbook is left open for the user, so nothing here closes
