@@ -79,7 +79,9 @@ Public Module AcadHost
         IO.Directory.CreateDirectory(IO.Path.Combine(HostFolder, "Help"))
         Dim help As String = IO.Path.Combine(HostFolder, "Help", "Civil3D2009.chm")
         ' Opening the placeholder runs it, as Windows opens a .chm in its viewer: it shows nothing.
-        IO.File.WriteAllText(help, "#!/bin/sh" & vbLf & "# Civil 3D help file (placeholder of the stand-in)" & vbLf)
-        System.Diagnostics.Process.Start("chmod", "+x """ & help & """").WaitForExit()
+        If Not IO.File.Exists(help) Then
+            IO.File.WriteAllText(help, "#!/bin/sh" & vbLf & "# Civil 3D help file (placeholder of the stand-in)" & vbLf)
+            System.Diagnostics.Process.Start("chmod", "+x """ & help & """").WaitForExit()
+        End If
     End Sub
 End Module
