@@ -10,6 +10,14 @@ Public Class HorizontalTests
         "<Site name=""S""><Alignment name=""SCS"" easting=""500600"" northing=""7500100"" azimuth=""100"" station=""1000"" increment=""20"">" &
         "<Tangent length=""120""/><Spiral length=""60"" radius=""250"" side=""left""/><Arc radius=""250"" length=""100"" side=""left""/>" &
         "<Spiral length=""60"" radius=""250"" side=""left""/><Tangent length=""180""/></Alignment></Site></Drawing>"
+    ' Alignments with no curve (one tangent due east; two in a row) ahead of TCT, one of increment 10 from
+    ' an odd station, and a site alignment ending at 43+17.29.
+    Private Const Tangents As String =
+        "<Drawing><Alignment name=""RETA"" easting=""500000"" northing=""7500000"" azimuth=""90"" station=""10"" increment=""20""><Tangent length=""100""/></Alignment>" &
+        "<Alignment name=""DUAS"" easting=""500000"" northing=""7500000"" azimuth=""30"" increment=""20""><Tangent length=""100""/><Tangent length=""50""/></Alignment>" &
+        "<Alignment name=""DEZ"" easting=""500000"" northing=""7500000"" azimuth=""0"" station=""1003.75"" increment=""10""><Tangent length=""40""/></Alignment>" &
+        "<Alignment name=""TCT"" easting=""500000"" northing=""7500000"" azimuth=""45"" increment=""20""><Tangent length=""150""/><Arc radius=""300"" length=""150""/><Tangent length=""200""/></Alignment>" &
+        "<Site name=""S""><Alignment name=""LONGA"" easting=""500000"" northing=""7500000"" azimuth=""90"" increment=""20""><Tangent length=""877.29""/></Alignment></Site></Drawing>"
     Private Shared ReadOnly A0 As Double = Math.PI / 4, D As Double = 0.5
 
     ''' <summary>Northing and easting of TCT at station s.</summary>
@@ -32,14 +40,20 @@ Public Class HorizontalTests
     ''' <summary>Runs command on the drawing, choosing ranges as a user does, and returns the rows of
     ''' the named alignment's table in the saved report (from its column header on).</summary>
     Private Shared Function Run(ByVal command As String, ByVal report As String, ByVal name As String, Optional ByVal act As Action(Of Form) = Nothing) As String()()
-        Dim rows = ExecuteReport(Drawing, command, report, act)
+        Return Table(ExecuteReport(Drawing, command, report, act), name)
+    End Function
+
+    ''' <summary>The rows of the named alignment's table in a report, from its column header on.</summary>
+    Private Shared Function Table(ByVal rows As String()(), ByVal name As String) As String()()
         Return TableFrom(rows, Array.FindIndex(rows, Function(r) r(0) = "Alinhamento: " & name) + 2)
     End Function
 
-    ''' <summary>Selects row index and types start and end stations into the form's boxes.</summary>
+    ''' <summary>Selects row index and types start and end stations (Nothing: left as listed)
+    ''' into the form's boxes.</summary>
     Private Shared Sub TypeRange(ByVal f As Form, ByVal index As Integer, ByVal start As String, ByVal [end] As String)
         Ctl(Of ListView)(f, "ListView").Items(index).Selected = True
         For Each box In {Tuple.Create("EndStaEdit", [end]), Tuple.Create("StartStaEdit", start)}
+            If box.Item2 Is Nothing Then Continue For
             Dim t = Ctl(Of TextBox)(f, box.Item1)
             t.Text = box.Item2
             GetType(Control).GetMethod("OnLostFocus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(t, {EventArgs.Empty})
@@ -70,6 +84,28 @@ Public Class HorizontalTests
         rows = Run("HORIZONTAL", "RelAlinhamentoHorizontal.xls", "SCS")
         Assert.Equal({"56+0.000", "59+0.000", "64+0.000", "67+0.000"}, rows(4).Skip(9))
         Near(100 - (0.4 + 0.24) * 180 / Math.PI, rows(5)(3), 0.000001)
+    End Sub
+
+    <Fact>
+    Public Sub PITableOfAlignmentsWithNoCurveGivesStartPIAndEndRows()
+        Dim report = ExecuteReport(Tangents, "HORIZONTAL", "RelAlinhamentoHorizontal.xls", Nothing)
+        Assert.Empty(Messages)
+        Dim rows = Table(report, "RETA")
+        Assert.Equal({"INÍCIO", "Y", "7500000"}, rows(2).Take(3))
+        Assert.Equal("0+10.000", rows(2)(9))
+        Near(500000, rows(3)(2)) : Near(90, rows(3)(3))
+        Assert.Equal("FIM", rows(4)(0))
+        Near(7500000, rows(4)(2)) : Near(500100, rows(5)(2))
+        Assert.Equal("5+10.000", rows(4)(12))
+        Assert.Equal(6, rows.Length)
+        ' Two tangents in a row: their PI between INÍCIO and FIM.
+        rows = Table(report, "DUAS")
+        Assert.Equal({"1", "Y"}, rows(4).Take(2))
+        Near(7500000 + 100 * Math.Cos(Math.PI / 6), rows(4)(2)) : Near(500050, rows(5)(2))
+        Assert.Equal("5+0.000", rows(4)(9))
+        Assert.Equal({"FIM", "7+10.000"}, {rows(6)(0), rows(6)(12)})
+        Assert.Equal(8, rows.Length)
+        Assert.Equal(8, Table(report, "TCT").Length)
     End Sub
 
     <Fact>
@@ -120,6 +156,22 @@ Public Class HorizontalTests
         Dim rows = Run("HORIZONTALPORESTACA", "RelHorizontalporEstaca.xls", "SCS", Sub(f) TypeRange(f, 1, "50+0.000", "60+0.000")).Skip(1).ToArray()
         Assert.Equal({"50+0.000 ", "56+0.000 TE", "59+0.000 EC", "60+0.000 ET"}, rows.Select(Function(r) r(0)).Where(Function(l) l.Length > 9 Or Sta(l) = 1000))
         Assert.All(rows, Sub(r) Assert.InRange(Sta(r(0)), 1000, 1200))
+    End Sub
+
+    <Fact>
+    Public Sub StationListReadsATypedStartAndTheListedEndWhole()
+        Dim rows = Table(ExecuteReport(Tangents, "HORIZONTALPORESTACA", "RelHorizontalporEstaca.xls", Sub(f) TypeRange(f, 4, "2+10", Nothing)), "LONGA").Skip(1).ToArray()
+        Assert.Equal({"2+10.000 ", "3+0.000 "}, rows.Take(2).Select(Function(r) r(0)))
+        Near(500050, rows(0)(2))
+        Assert.Equal("43+17.290 ", rows.Last()(0))
+        Near(500877.29, rows.Last()(2))
+    End Sub
+
+    <Fact>
+    Public Sub StationListOfIncrement10FromAnOddStartGivesEveryWholeStation()
+        Dim rows = Table(ExecuteReport(Tangents, "HORIZONTALPORESTACA", "RelHorizontalporEstaca.xls", Nothing), "DEZ").Skip(1).ToArray()
+        Assert.Equal({"100+3.750 ", "101+0.000 ", "102+0.000 ", "103+0.000 ", "104+0.000 ", "104+3.750 "}, rows.Select(Function(r) r(0)))
+        Near(7500006.25, rows(1)(1))
     End Sub
 
     <Theory>

@@ -109,33 +109,23 @@ Public Class frmNotaDeServico
     End Sub
 
     ''' <summary>
-    ''' Reads a station label back: whole stations times the alignment's StationIndexIncrement plus
-    ''' the part after "+"; a value without "+" is read whole.
-    ''' </summary>
-    Private Function LeEstaca(ByVal texto As String) As Double
-        Dim partes() As String = texto.Split("+"c)
-        If partes.Length < 2 Then Return Val(texto)
-        Return Val(partes(0)) * BaselineAtual().mObject.Alignment.StationIndexIncrement + Val(partes(1))
-    End Function
-
-    ''' <summary>
     ''' Takes both station boxes; a value outside the baseline's range, or a start past the end,
     ''' is reported and reset to the baseline's limit. Returns False when a value was reset.
     ''' </summary>
     Private Function ValidaEstacas() As Boolean
         If BaselineCombo.Items.Count = 0 Then Return False
         Dim oBaseline As Autodesk.AECC.Interop.Roadway.IAeccBaseline = BaselineAtual().mObject
-        Dim fStart As Double = LeEstaca(StartStaEdit.Text)
-        Dim fEnd As Double = LeEstaca(EndStaEdit.Text)
+        Dim fStart As Double = Util.valorEstaca(StartStaEdit.Text, oBaseline.Alignment)
+        Dim fEnd As Double = Util.valorEstaca(EndStaEdit.Text, oBaseline.Alignment)
         ValidaEstacas = True
 
         ' The limits are compared as their labels show them, as the station boxes hold labels.
-        If fStart < LeEstaca(oBaseline.Alignment.GetStationStringWithEquations(oBaseline.StartStation)) Or fStart > fEnd Then
+        If fStart < Util.valorEstaca(oBaseline.Alignment.GetStationStringWithEquations(oBaseline.StartStation), oBaseline.Alignment) Or fStart > fEnd Then
             MsgBox("The StartStation Value is out of range")
             fStart = oBaseline.StartStation
             ValidaEstacas = False
         End If
-        If fEnd > LeEstaca(oBaseline.Alignment.GetStationStringWithEquations(oBaseline.EndStation)) Or fEnd < fStart Then
+        If fEnd > Util.valorEstaca(oBaseline.Alignment.GetStationStringWithEquations(oBaseline.EndStation), oBaseline.Alignment) Or fEnd < fStart Then
             MsgBox("The EndStation Value is out of range")
             fEnd = oBaseline.EndStation
             ValidaEstacas = False

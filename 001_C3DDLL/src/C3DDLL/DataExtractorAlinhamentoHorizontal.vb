@@ -798,10 +798,10 @@ Namespace C3DDLL
 
             'Organizando a Matriz Dados Finais
 
-            ReDim dadosfinais(stations.Count, 30)
+            ReDim dadosfinais(2 * linhaFinal + 3, 30)
             ' dadosfinais holds two lines per report item, the Y line and the X line below it. A
             ' dadosfinaisRowSpan of 2 makes a cell cover two lines; 1 covers one.
-            ReDim dadosfinaisRowSpan(stations.Count, 30)
+            ReDim dadosfinaisRowSpan(2 * linhaFinal + 3, 30)
 
             'Verificando e preenchendo o caso de circular e Perimetral, Final e Inicial.
 
@@ -831,10 +831,10 @@ INICIO:
                 dadosfinaisRowSpan(0, 0) = 2
                 dadosfinais(0, 1) = "Y"
                 dadosfinais(1, 1) = "X"
-                ' When the first recorded point differs in northing from the first row's PI, the
+                ' When the first recorded point differs from the first row's PI, the
                 ' header stands alone at that point and the loop below starts from merged row 0.
                 ' Otherwise the header is built from merged row 0 itself.
-                If Not Val(ptsC3D(0, 1)) = Val(matrizTodasEstruturas(0, 15)) Then
+                If Not (Val(ptsC3D(0, 1)) = Val(matrizTodasEstruturas(0, 15)) And Val(ptsC3D(0, 2)) = Val(matrizTodasEstruturas(0, 16))) Then
                     dadosfinais(0, 2) = CDbl(ptsC3D(0, 1))
                     dadosfinais(1, 2) = CDbl(ptsC3D(0, 2))
                     dadosfinais(0, 3) = ""

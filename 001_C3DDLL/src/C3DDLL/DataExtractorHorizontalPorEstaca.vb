@@ -129,11 +129,11 @@ Public Module DataExtractorHorizontalPorEstaca
         ReDim matrizTodosPontos(Int(oAlignment.EndingStation - oAlignment.StartingStation), 5)
         linhaTodosPontos = 0
 
-        ' The first regular station is a multiple of the increment taken at least 20 past the
-        ' start. With start 0 and increment 20 it is Int(20 / 20) * 20 = 20. With start 25 and
-        ' increment 20 it is Int(45 / 20) * 20 = 40. The start itself is added as its own row in
+        ' The first regular station is the first whole station after the start. With start 0
+        ' and increment 20 it is Int(20 / 20) * 20 = 20. With start 1003.75 and increment 10 it
+        ' is Int(1013.75 / 10) * 10 = 1010. The start itself is added as its own row in
         ' montaDadosFinais.
-        stationValue = oAlignment.StationIndexIncrement * Int((oAlignment.StartingStation + 20) / oAlignment.StationIndexIncrement)
+        stationValue = oAlignment.StationIndexIncrement * Int((oAlignment.StartingStation + oAlignment.StationIndexIncrement) / oAlignment.StationIndexIncrement)
 
 
         For station = stationValue To oAlignment.EndingStation Step oAlignment.StationIndexIncrement

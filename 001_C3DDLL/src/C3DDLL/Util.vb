@@ -455,9 +455,9 @@ Namespace C3DDLL
 
             ' Without a "+", the whole text counts as stations: "61" with increment 20 gives 1220.
             If flag Then
-                ' The length tam - inicioParteDecimal drops the last character, which covers the
-                ' closing "}". "61+14.500}" yields "14.500", but plain "61+14.567" yields "14.56".
-                auxValor2 = Mid(valor, inicioParteDecimal, tam - inicioParteDecimal)
+                ' The rest of the text after "+"; Val stops at a closing "}", so "61+14.500}" and
+                ' "61+14.500" both yield 14.5.
+                auxValor2 = Mid(valor, inicioParteDecimal)
 
             End If
 
