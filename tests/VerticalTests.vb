@@ -14,6 +14,11 @@ Public Class VerticalTests
         "<PVI station=""500"" elevation=""100.3""/></Profile>" &
         "<Profile name=""Terreno"" type=""ExistingGround""><PVI station=""0"" elevation=""99""/><PVI station=""500"" elevation=""101""/></Profile>" &
         "</Alignment></Drawing>"
+    ' A profile from 1030.5 to 1487.25 inside its alignment (1000 to 1500).
+    Private Const Inside As String =
+        "<Drawing><Alignment name=""B"" easting=""500000"" northing=""7500000"" azimuth=""45"" station=""1000"" increment=""20""><Tangent length=""500""/>" &
+        "<Profile name=""Greide""><PVI station=""1030.5"" elevation=""100""/><PVI station=""1250"" elevation=""104"" length=""100""/>" &
+        "<PVI station=""1487.25"" elevation=""101""/></Profile></Alignment></Drawing>"
     ' Station, elevation, length before and after of each PVI.
     Private Shared ReadOnly PVI As Double(,) = {{0, 98, 0, 0}, {150, 101, 40, 40}, {320, 97.6, 50, 70}, {500, 100.3, 0, 0}}
 
@@ -46,8 +51,8 @@ Public Class VerticalTests
 
     ''' <summary>Runs command, acting on the form before Executar, and returns the rows of Greide's
     ''' table in the saved report, from below its column headers.</summary>
-    Private Shared Function Run(ByVal command As String, ByVal report As String, ByVal headers As Integer, Optional ByVal act As Action(Of Form) = Nothing) As String()()
-        Dim rows = ExecuteReport(Drawing, command, report, act)
+    Private Shared Function Run(ByVal command As String, ByVal report As String, ByVal headers As Integer, Optional ByVal act As Action(Of Form) = Nothing, Optional ByVal xml As String = Drawing) As String()()
+        Dim rows = ExecuteReport(xml, command, report, act)
         Return TableFrom(rows, Array.FindIndex(rows, Function(r) r(0) = "Greide") + 1 + headers)
     End Function
 
@@ -73,6 +78,34 @@ Public Class VerticalTests
         Assert.Equal({"5+10.000 PCV", "7+10.000 PIV", "9+10.000 PTV", "13+10.000 PCV", "16+0.000 PIV", "19+10.000 PTV"},
                      labels.Where(Function(l) l.EndsWith("V")))
         Assert.Equal(100.6, Num(rows(labels.IndexOf("7+10.000 PIV"))(1)), 9)
+    End Sub
+
+    ''' <summary>Only rows in the typed range, each point on its own station: the crest's PCV and
+    ''' PIV are in, its PTV out; the profile's end is out.</summary>
+    <Fact>
+    Public Sub StationReportListsOnlyTheTypedRange()
+        Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, Sub(f) TypeRange(f, "4+00.00", "9+00.00"))
+        Assert.Equal({"4+0.000 ", "5+0.000 ", "5+10.000 PCV", "6+0.000 ", "7+0.000 ", "7+10.000 PC", "7+10.000 PIV", "8+0.000 ", "9+0.000 "}, rows.Select(Function(r) r(0)))
+        Assert.All(rows, Sub(r) Assert.InRange(Num(r(1)) - Elev(Sta(r(0))), -0.000001, 0.000001))
+    End Sub
+
+    <Fact>
+    Public Sub StationReportListsTheEndStationOnce()
+        Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, Sub(f) TypeRange(f, "20+00.00", "25+00.00"))
+        Assert.Equal({"20+0.000 ", "21+0.000 ", "22+0.000 ", "23+0.000 ", "24+0.000 ", "25+0.000 "}, rows.Select(Function(r) r(0)))
+    End Sub
+
+    <Fact>
+    Public Sub StationReportOfAProfileInsideItsAlignmentStartsAndEndsWithTheProfile()
+        Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, xml:=Inside)
+        Assert.Equal({"51+10.500 ", "100"}, rows.First())
+        Assert.Equal({"74+07.25 ", "101"}, rows.Last())
+    End Sub
+
+    <Fact>
+    Public Sub StationReportListsTheFirstWholeStationAfterTheStart()
+        Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, xml:=Inside)
+        Assert.Equal(Enumerable.Range(52, 23).Select(Function(i) i & "+0.000 "), rows.Select(Function(r) r(0)).Where(Function(l) l.EndsWith("0.000 ")))
     End Sub
 
     <Fact>

@@ -165,7 +165,7 @@ Public Module DataExtractorVerticalPorEstaca
         ' kept as strings.
         If oProfile.Alignment.PointLocationEx(vPoint, 0.0, 0.0, xStart, xEnd, verifica) = 0 Then
 
-            inicioAlinhamentoEstaca = oProfile.Alignment.StartingStation
+            inicioAlinhamentoEstaca = oProfile.StartingStation
             inicioAlinhamentoElevacao = oProfile.ElevationAt(vPoint)
 
         End If
@@ -179,7 +179,7 @@ Public Module DataExtractorVerticalPorEstaca
         ' strings.
         If oProfile.Alignment.PointLocationEx(oProfile.EndingStation(), 0.0, 0.0, xStart, xEnd, verifica) = 0 Then
 
-            fimAlinhamentoEstaca = oProfile.Alignment.EndingStation
+            fimAlinhamentoEstaca = oProfile.EndingStation
             fimAlinhamentoElevacao = oProfile.ElevationAt(oProfile.EndingStation)
         End If
 
@@ -188,12 +188,11 @@ Public Module DataExtractorVerticalPorEstaca
         'ADICIONA OS PONTOS NAS MATRIZES, INICIANDO NA ESTACA INICIAL
         On Error Resume Next
 
-        ' Worked numbers: if this quotient is 61.7 with an increment of 20, Math.Round gives 62,
-        ' and the first regular station is (62 + 1) × 20 = 1260. Math.Round uses banker's
-        ' rounding, so 62.5 becomes 62.
+        ' Worked numbers: if this quotient is 61.7 with an increment of 20, Int gives 61, and the
+        ' first regular station is (61 + 1) × 20 = 1240, the first whole station after the start.
         stationStartInt = Double.Parse(Util.pegaInteiro(oProfile.StartingStation) / oProfile.Alignment.StationIndexIncrement)
 
-        totalvoltas = Math.Round(stationStartInt)
+        totalvoltas = Int(stationStartInt)
 
         stationStartInc = Double.Parse((totalvoltas + 1) * oProfile.Alignment.StationIndexIncrement)
 
@@ -212,7 +211,7 @@ Public Module DataExtractorVerticalPorEstaca
                     vCounterInt = vCounter
                 End If
             Next 'vCounterInt
-            If bExists = False Then
+            If bExists = False And i >= stationStart And i <= stationEnd Then
 
                 ' Regular stations leave column 2 empty, so later they count as non-PI rows and
                 ' are always listed.
@@ -296,8 +295,8 @@ Public Module DataExtractorVerticalPorEstaca
             oObj = oStation
 
             ' GetStations covers the whole alignment, so only points within the profile's start
-            ' and end stations are kept.
-            If (oObj.Station >= oProfile.StartingStation) And (oObj.Station <= oProfile.EndingStation()) Then
+            ' and end stations and within the chosen range are kept.
+            If (oObj.Station >= oProfile.StartingStation) And (oObj.Station <= oProfile.EndingStation()) And oObj.Station >= stationStart And oObj.Station <= stationEnd Then
 
                 ' Each recognised geometry type adds one row with station, elevation and the label
                 ' named in its trailing comment. The counters track how many of each open and
@@ -401,19 +400,21 @@ Public Module DataExtractorVerticalPorEstaca
 
         Next oStation
 
-        ' The profile's own points: a PIV at each inner PVI, with its PCV and PTV when it has a curve.
+        ' The profile's own points: a PIV at each inner PVI, with its PCV and PTV when it has a
+        ' curve; each is listed when its own station lies in the chosen range.
         For Each oPVI As AeccProfilePVI In oProfile.PVIs
             If oPVI.Station > oProfile.StartingStation And oPVI.Station < oProfile.EndingStation Then
-                If TypeOf oPVI Is AeccProfilePVICurve Then AdicionaPontoVertical(oProfile, CType(oPVI, AeccProfilePVICurve).BeginStation, "PCV")
-                AdicionaPontoVertical(oProfile, oPVI.Station, "PIV")
-                If TypeOf oPVI Is AeccProfilePVICurve Then AdicionaPontoVertical(oProfile, CType(oPVI, AeccProfilePVICurve).EndStation, "PTV")
+                If TypeOf oPVI Is AeccProfilePVICurve Then AdicionaPontoVertical(oProfile, CType(oPVI, AeccProfilePVICurve).BeginStation, "PCV", stationStart, stationEnd)
+                AdicionaPontoVertical(oProfile, oPVI.Station, "PIV", stationStart, stationEnd)
+                If TypeOf oPVI Is AeccProfilePVICurve Then AdicionaPontoVertical(oProfile, CType(oPVI, AeccProfilePVICurve).EndStation, "PTV", stationStart, stationEnd)
             End If
         Next
 
         organizaTodosPontos(oProfile, stationStart, stationEnd)
 
     End Function 'ExtractDataPontosNotaveis
-    Private Sub AdicionaPontoVertical(ByVal oProfile As AeccProfile, ByVal station As Double, ByVal nome As String)
+    Private Sub AdicionaPontoVertical(ByVal oProfile As AeccProfile, ByVal station As Double, ByVal nome As String, ByVal stationStart As Double, ByVal stationEnd As Double)
+        If station < stationStart Or station > stationEnd Then Exit Sub
         matrizTodosPontos(linhaTodosPontos, 0) = station
         matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(station)
         matrizTodosPontos(linhaTodosPontos, 2) = nome
@@ -515,7 +516,7 @@ Public Module DataExtractorVerticalPorEstaca
         If datasheet = "PC" Or datasheet = "TE" Or inicioAlinhamentoInsere = "PC" Or inicioAlinhamentoInsere = "TE" Then verifica = False
 
         ' The start row is added only when the start station precedes the first sorted point.
-        ' stationStart and stationEnd filter only this row.
+        ' stationStart and stationEnd filter it, as they filter every point.
         If Convert.ToDouble(inicioAlinhamentoEstaca) < CDbl(matrizTodosPontos(0, 0)) Then
             If (CDbl(inicioAlinhamentoEstaca) >= stationStart And CDbl(inicioAlinhamentoEstaca) <= stationEnd) Then
                 matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet
@@ -582,9 +583,10 @@ Public Module DataExtractorVerticalPorEstaca
         If controleCE > controleEC Then datasheet = "EC"
 
         'ULTIMO PONTO
-        If fimAlinhamentoEstaca > matrizTodosPontos(rodou, 0) Then
+        If CDbl(fimAlinhamentoEstaca) > CDbl(matrizTodosPontos(z - 1, 0)) And CDbl(fimAlinhamentoEstaca) <= stationEnd Then
             ' The end row is formatted with GetStationStringWithEquations, unlike the other rows,
-            ' and is added only when the end station lies beyond the station in row rodou.
+            ' and is added only when the end station lies in the range and beyond the last point
+            ' listed.
             matrizDadosFinais(rodou, 0) = oProfile.Alignment.GetStationStringWithEquations(Val(fimAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet
             matrizDadosFinais(rodou, 1) = CDbl(fimAlinhamentoElevacao)
             rodou = rodou + 1
