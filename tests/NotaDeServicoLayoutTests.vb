@@ -67,6 +67,34 @@ Public Class NotaDeServicoLayoutTests
                $"<SampleLineGroup name=""G"">{linhas}</SampleLineGroup></Alignment><Corridor name=""C""><Baseline alignment=""E"">{secoes}</Baseline></Corridor><Block name=""NS_A4""/></Drawing>"
     End Function
 
+    ''' <summary>Three sections of code Top, the last two in asymmetric views (offsets -20/16 and -75/85).</summary>
+    Private Const Assimetricas As String =
+        "<Drawing><Alignment name=""E"" easting=""0"" northing=""0"" azimuth=""90"" increment=""20""><Tangent length=""200""/><SampleLineGroup name=""G"">" &
+        "<SampleLine name=""S20"" station=""20""><SectionView x=""320000"" y=""1000"" offsetLeft=""-10"" offsetRight=""10"" elevationMin=""96"" elevationMax=""104""/></SampleLine>" &
+        "<SampleLine name=""S40"" station=""40""><SectionView x=""320100"" y=""1000"" offsetLeft=""-20"" offsetRight=""16"" elevationMin=""96"" elevationMax=""104""/></SampleLine>" &
+        "<SampleLine name=""S60"" station=""60""><SectionView x=""320400"" y=""1000"" offsetLeft=""-75"" offsetRight=""85"" elevationMin=""90"" elevationMax=""110""/></SampleLine>" &
+        "</SampleLineGroup></Alignment><Corridor name=""C""><Baseline alignment=""E"">" &
+        "<Section station=""20""><Point offset=""-8"" elevation=""100""/><Point offset=""0"" elevation=""98""/><Point offset=""8"" elevation=""100""/><Link codes=""Top"" points=""1 2""/><Link codes=""Top"" points=""2 3""/></Section>" &
+        "<Section station=""40""><Point offset=""-15"" elevation=""101""/><Point offset=""0"" elevation=""99""/><Point offset=""12"" elevation=""100""/><Link codes=""Top"" points=""1 2""/><Link codes=""Top"" points=""2 3""/></Section>" &
+        "<Section station=""60""><Point offset=""-60"" elevation=""102""/><Point offset=""0"" elevation=""99""/><Point offset=""70"" elevation=""101""/><Link codes=""Top"" points=""1 2""/><Link codes=""Top"" points=""2 3""/></Section>" &
+        "</Baseline></Corridor><Block name=""NS_A4""/></Drawing>"
+
+    <Fact>
+    Public Sub TodasAsFolhasGiradas()
+        Dim drawn = Run(Assimetricas, Nothing, Nothing)
+        Assert.Equal({"NS_S20 PlotRotation=ac90degrees", "NS_S40 PlotRotation=ac90degrees", "NS_S60 PlotRotation=ac90degrees"},
+                     drawn.Where(Function(l) l(0) = "Layout" AndAlso l(1).StartsWith("NS_")).Select(Function(l) l(1) & " " & l(2)))
+    End Sub
+
+    <Fact>
+    Public Sub VistaCentradaNosPontosDaSecao()
+        Dim drawn = Run(Assimetricas, Nothing, Nothing)
+        ' X: the axis (x - offsetLeft) plus the middle of the offsets; Y: y plus the middle of the
+        ' elevations above elevationMin.
+        Assert.Equal({"ViewCenter=320010,1003,0", "ViewCenter=320118.5,1004,0", "ViewCenter=320480,1010.5,0"},
+                     drawn.Where(Function(l) l(0).StartsWith("NS_") AndAlso l(1) = "PViewport").Select(Function(l) l(6)))
+    End Sub
+
     <Fact>
     Public Sub EscalaPelaLarguraDaSecao()
         Dim drawn = Run(Larguras(50, 50.5, 120, 180, 240), Nothing, Nothing)

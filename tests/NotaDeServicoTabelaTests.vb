@@ -51,6 +51,22 @@ Public Class NotaDeServicoTabelaTests
         Assert.Empty(Messages)
     End Sub
 
+    <Fact>
+    Public Sub EstacaForaDoIntervaloAvisaUmaVez()
+        RunCommand(NewDrawing(IO.File.ReadAllText(Example)), "NOTADESERVICOCANAL",
+                   Sub(f)
+                       Dim inicio = Ctl(Of TextBox)(f, "StartStaEdit")
+                       f.Activate()
+                       inicio.Focus()
+                       Application.DoEvents()
+                       inicio.Text = "9+00.00"
+                       ' Into the other box: the message box then takes the focus from it.
+                       Ctl(Of TextBox)(f, "EndStaEdit").Focus()
+                       Application.DoEvents()
+                   End Sub)
+        Assert.Equal({"The StartStation Value is out of range"}, Messages)
+    End Sub
+
     ''' <summary>ExtractDataNSCanal on the example's canal, code Top.</summary>
     Private Shared Function Extrai(ByVal inicio As Double, ByVal fim As Double) As Scripting.Dictionary
         DrawingFile.Load(Example)

@@ -109,23 +109,24 @@ Public Class frmNotaDeServico
     End Sub
 
     ''' <summary>
-    ''' Takes both station boxes; a value outside the baseline's range, or a start past the end,
-    ''' is reported and reset to the baseline's limit. Returns False when a value was reset.
+    ''' Checks the station box given against the other's accepted value, or both boxes when none is
+    ''' given; a value outside the baseline's range, or a start past the end, is reported and reset
+    ''' to the baseline's limit. Returns False when a value was reset.
     ''' </summary>
-    Private Function ValidaEstacas() As Boolean
+    Private Function ValidaEstacas(Optional ByVal caixa As TextBox = Nothing) As Boolean
         If BaselineCombo.Items.Count = 0 Then Return False
         Dim oBaseline As Autodesk.AECC.Interop.Roadway.IAeccBaseline = BaselineAtual().mObject
-        Dim fStart As Double = Util.valorEstaca(StartStaEdit.Text, oBaseline.Alignment)
-        Dim fEnd As Double = Util.valorEstaca(EndStaEdit.Text, oBaseline.Alignment)
+        Dim fStart As Double = If(caixa Is EndStaEdit, g_StartStation, CDbl(Util.valorEstaca(StartStaEdit.Text, oBaseline.Alignment)))
+        Dim fEnd As Double = If(caixa Is StartStaEdit, g_EndStation, CDbl(Util.valorEstaca(EndStaEdit.Text, oBaseline.Alignment)))
         ValidaEstacas = True
 
         ' The limits are compared as their labels show them, as the station boxes hold labels.
-        If fStart < Util.valorEstaca(oBaseline.Alignment.GetStationStringWithEquations(oBaseline.StartStation), oBaseline.Alignment) Or fStart > fEnd Then
+        If caixa IsNot EndStaEdit And (fStart < Util.valorEstaca(oBaseline.Alignment.GetStationStringWithEquations(oBaseline.StartStation), oBaseline.Alignment) Or fStart > fEnd) Then
             MsgBox("The StartStation Value is out of range")
             fStart = oBaseline.StartStation
             ValidaEstacas = False
         End If
-        If fEnd > Util.valorEstaca(oBaseline.Alignment.GetStationStringWithEquations(oBaseline.EndStation), oBaseline.Alignment) Or fEnd < fStart Then
+        If caixa IsNot StartStaEdit And (fEnd > Util.valorEstaca(oBaseline.Alignment.GetStationStringWithEquations(oBaseline.EndStation), oBaseline.Alignment) Or fEnd < fStart) Then
             MsgBox("The EndStation Value is out of range")
             fEnd = oBaseline.EndStation
             ValidaEstacas = False
@@ -137,8 +138,9 @@ Public Class frmNotaDeServico
         EndStaEdit.Text = oBaseline.Alignment.GetStationStringWithEquations(fEnd)
     End Function
 
+    ''' <summary>Each box checks itself on its own LostFocus.</summary>
     Private Sub StaEdit_LostFocus(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles StartStaEdit.LostFocus, EndStaEdit.LostFocus
-        ValidaEstacas()
+        ValidaEstacas(sender)
     End Sub
 
     Private Sub CancelButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelButton.Click

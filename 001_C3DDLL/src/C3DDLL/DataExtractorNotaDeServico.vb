@@ -332,8 +332,9 @@ Public Module DataExtractorNotaDeServico
                     configLayout = oAcadDoc.Layouts(nameLayout).CanonicalMediaName
                     configLayout = oAcadDoc.Layouts(nameLayout).ConfigName
 
-                    ' After these three checks the active layout's plot rotation is always 90
-                    ' degrees. Each change is followed by a regen.
+                    ' The new sheet is made current, so after these three checks its plot rotation
+                    ' is always 90 degrees. Each change is followed by a regen.
+                    oAcadDoc.ActiveLayout = oAcadDoc.Layouts(nameLayout)
                     If (oAcadDoc.ActiveLayout.PlotRotation = AcPlotRotation.ac0degrees) Then
                         oAcadDoc.ActiveLayout.PlotRotation = AcPlotRotation.ac90degrees
                         oAcadDoc.Regen(AcRegenType.acAllViewports)
@@ -1140,12 +1141,14 @@ Skip1:
     ''' order (lines out of [stationStart, stationEnd] or without a section view keep zero counts),
     ''' from the points ExtractDataNSCanal takes, each side from the axis outward. From column 0 the
     ''' left points as offset/elevation pairs, their count in 198; from two columns after them the
-    ''' right points (offset 0 included), their count in 199. 190/191 and 192/193 the section view's
-    ''' lower-left and upper-right corners; 194 the outermost right and 195 the outermost left offset
-    ''' (0 with no point on that side); 196 the lowest point's height above the view's bottom and 201
-    ''' the highest one's depth below its top, 197 and 202 the margin kept above and below them; 203
-    ''' and 204 the right and left corners' X less the axis X (the marker bases); 200 the elevation at
-    ''' the axis; 205 the width, 194 - 195. linhaMatrizEsquerda/Direita get the rows,
+    ''' right points (offset 0 included), their count in 199. 190/191 the section view's lower-left
+    ''' corner, 192 its left edge mirrored about the axis (its right edge when the view is symmetric)
+    ''' and 193 its top; 194 the outermost right and 195 the outermost left offset (0 with no point on
+    ''' that side); 196 the lowest point's height above the view's bottom and 201 the highest one's
+    ''' depth below its top, 197 and 202 the margin kept above and below them; 203 the axis X less the
+    ''' left corner's X and 204 its opposite, so that 190 - 204 and 192 - 203 are the axis X (the
+    ''' marker bases) and the zoom window runs from offset 195 to offset 194 for any view; 200 the
+    ''' elevation at the axis; 205 the width, 194 - 195. linhaMatrizEsquerda/Direita get the rows,
     ''' colunaMatrizEsquerda/Direita the most columns a side takes, controlaSecao the sections filled.
     ''' </summary>
     Public Sub preencheMatrizPontoCota(ByVal oCorridor As AeccCorridor, ByVal oBaseline As AeccBaseline, ByVal oSampleLineGroup As AeccSampleLineGroup, ByVal stationStart As Double, ByVal stationEnd As Double, ByVal sCodeName As String)
@@ -1228,7 +1231,7 @@ Skip1:
 
                 matrizPontoCota(linha, 190) = pontoMinimo(0)
                 matrizPontoCota(linha, 191) = pontoMinimo(1)
-                matrizPontoCota(linha, 192) = pontoMaximo(0)
+                matrizPontoCota(linha, 192) = 2 * eixoX - pontoMinimo(0)
                 matrizPontoCota(linha, 193) = pontoMaximo(1)
                 matrizPontoCota(linha, 194) = If(qtdeDireita > 0, direita(qtdeDireita - 1)(nOffsetIndex), 0)
                 matrizPontoCota(linha, 195) = If(qtdeEsquerda > 0, esquerda(qtdeEsquerda - 1)(nOffsetIndex), 0)
@@ -1239,7 +1242,7 @@ Skip1:
                 matrizPontoCota(linha, 200) = cotaEixo
                 matrizPontoCota(linha, 201) = sectionView.ElevationMax - elevMax
                 matrizPontoCota(linha, 202) = folga
-                matrizPontoCota(linha, 203) = pontoMaximo(0) - eixoX
+                matrizPontoCota(linha, 203) = eixoX - pontoMinimo(0)
                 matrizPontoCota(linha, 204) = pontoMinimo(0) - eixoX
                 matrizPontoCota(linha, 205) = matrizPontoCota(linha, 194) - matrizPontoCota(linha, 195)
 
