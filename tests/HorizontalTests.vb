@@ -48,18 +48,6 @@ Public Class HorizontalTests
         Return TableFrom(rows, Array.FindIndex(rows, Function(r) r(0) = "Alinhamento: " & name) + 2)
     End Function
 
-    ''' <summary>Selects row index and types start and end stations (Nothing: left as listed)
-    ''' into the form's boxes.</summary>
-    Private Shared Sub TypeRange(ByVal f As Form, ByVal index As Integer, ByVal start As String, ByVal [end] As String)
-        Ctl(Of ListView)(f, "ListView").Items(index).Selected = True
-        For Each box In {Tuple.Create("EndStaEdit", [end]), Tuple.Create("StartStaEdit", start)}
-            If box.Item2 Is Nothing Then Continue For
-            Dim t = Ctl(Of TextBox)(f, box.Item1)
-            t.Text = box.Item2
-            GetType(Control).GetMethod("OnLostFocus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(t, {EventArgs.Empty})
-        Next
-    End Sub
-
     <Fact>
     Public Sub PITableGivesPIsCurvePointsAzimuthsAndStations()
         Dim rows = Run("HORIZONTAL", "RelAlinhamentoHorizontal.xls", "TCT")

@@ -61,6 +61,18 @@ Public Module TestSupport
         Return CType(f.Controls.Find(name, True).Single(), T)
     End Function
 
+    ''' <summary>Selects row index and types start and end stations (Nothing: left as listed)
+    ''' into the form's boxes.</summary>
+    Public Sub TypeRange(ByVal f As Form, ByVal index As Integer, ByVal start As String, ByVal [end] As String)
+        Ctl(Of ListView)(f, "ListView").Items(index).Selected = True
+        For Each box In {Tuple.Create("EndStaEdit", [end]), Tuple.Create("StartStaEdit", start)}
+            If box.Item2 Is Nothing Then Continue For
+            Dim t = Ctl(Of TextBox)(f, box.Item1)
+            t.Text = box.Item2
+            GetType(Control).GetMethod("OnLostFocus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(t, {EventArgs.Empty})
+        Next
+    End Sub
+
     ''' <summary>Writes a drawing file into a new temporary folder and returns its path.</summary>
     Public Function NewDrawing(ByVal xml As String) As String
         Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), "c3ddll-" & Guid.NewGuid().ToString("N"))

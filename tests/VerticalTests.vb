@@ -56,16 +56,6 @@ Public Class VerticalTests
         Return TableFrom(rows, Array.FindIndex(rows, Function(r) r(0) = "Greide") + 1 + headers)
     End Function
 
-    ''' <summary>Types start and end stations into the boxes for the first profile, as a user does.</summary>
-    Private Shared Sub TypeRange(ByVal f As Form, ByVal start As String, ByVal [end] As String)
-        Ctl(Of ListView)(f, "ListView").Items(0).Selected = True
-        For Each box In {Tuple.Create("EndStaEdit", [end]), Tuple.Create("StartStaEdit", start)}
-            Dim t = Ctl(Of TextBox)(f, box.Item1)
-            t.Text = box.Item2
-            GetType(Control).GetMethod("OnLostFocus", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(t, {EventArgs.Empty})
-        Next
-    End Sub
-
     <Fact>
     Public Sub StationReportGivesTheElevationAtEveryStationAndCurvePoint()
         Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2)
@@ -84,14 +74,14 @@ Public Class VerticalTests
     ''' PIV are in, its PTV out; the profile's end is out.</summary>
     <Fact>
     Public Sub StationReportListsOnlyTheTypedRange()
-        Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, Sub(f) TypeRange(f, "4+00.00", "9+00.00"))
+        Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, Sub(f) TypeRange(f, 0, "4+00.00", "9+00.00"))
         Assert.Equal({"4+0.000 ", "5+0.000 ", "5+10.000 PCV", "6+0.000 ", "7+0.000 ", "7+10.000 PC", "7+10.000 PIV", "8+0.000 ", "9+0.000 "}, rows.Select(Function(r) r(0)))
         Assert.All(rows, Sub(r) Assert.InRange(Num(r(1)) - Elev(Sta(r(0))), -0.000001, 0.000001))
     End Sub
 
     <Fact>
     Public Sub StationReportListsTheEndStationOnce()
-        Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, Sub(f) TypeRange(f, "20+00.00", "25+00.00"))
+        Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, Sub(f) TypeRange(f, 0, "20+00.00", "25+00.00"))
         Assert.Equal({"20+0.000 ", "21+0.000 ", "22+0.000 ", "23+0.000 ", "24+0.000 ", "25+0.000 "}, rows.Select(Function(r) r(0)))
     End Sub
 
@@ -134,7 +124,7 @@ Public Class VerticalTests
     <InlineData("15+00.00", "25+00.00", "2")>
     <InlineData("10+00.00", "13+00.00", "")>
     Public Sub RangeCuttingACurveListsTheWholeCurve(ByVal start As String, ByVal [end] As String, ByVal curves As String)
-        Dim rows = Run("VERTICAL", "RelAlinhamentoVertical.xls", 3, Sub(f) TypeRange(f, start, [end]))
+        Dim rows = Run("VERTICAL", "RelAlinhamentoVertical.xls", 3, Sub(f) TypeRange(f, 0, start, [end]))
         Assert.Equal(curves, String.Join(" ", rows.Where(Function(r) r(0) <> "").Select(Function(r) r(0))))
         Assert.Equal(3 * curves.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Length, rows.Length)
         If curves.StartsWith("1") Then Assert.Equal({"PCV", "5+10.000"}, rows(0).Skip(1).Take(2))
@@ -147,9 +137,9 @@ Public Class VerticalTests
         Dim texts As New List(Of String)
         Run(command, report, 3,
             Sub(f)
-                TypeRange(f, "5+10.00", "20+00.00")
+                TypeRange(f, 0, "5+10.00", "20+00.00")
                 texts.Add(Ctl(Of TextBox)(f, "StartStaEdit").Text)
-                TypeRange(f, "21+00.00", "20+00.00")
+                TypeRange(f, 0, "21+00.00", "20+00.00")
                 texts.Add(Ctl(Of TextBox)(f, "StartStaEdit").Text)
             End Sub)
         Assert.Equal({"5+10.00", "0+00.00"}, texts)
