@@ -48,8 +48,9 @@ namespace Subassembly
                 }
                 else
                 {//Shipping installed
-                    // When the helper library exists but no template is present, nothing is
-                    // loaded, so every public method then invokes a null MethodInfo and throws.
+                    // When the helper library exists but no template is present, the existing
+                    // library is loaded as it is.
+                    InitializeMethods(proxyDll);
                     return;
                 }
             }
@@ -81,8 +82,8 @@ namespace Subassembly
 
         static void InitializeMethods(string dllFile)
         {
-            // Any load or lookup failure is swallowed, leaving the fields null; later calls then
-            // fail when invoked instead of when the type initializes.
+            // A load or lookup failure leaves the static constructor with its cause, as a
+            // compile error does.
             try
             {
                 Assembly proxy_assembly = Assembly.LoadFrom(dllFile);
@@ -96,8 +97,9 @@ namespace Subassembly
 
                 _subassemblyProxy = Activator.CreateInstance(subassemblyClass);
             }
-            catch (System.Exception)
+            catch (System.Exception ex)
             {
+                throw new ApplicationException("Failed to load the proxy assembly " + dllFile, ex);
             }
         }
         static void CompileCodes(string sourceCodes, string[] assembliesReferenced, string outputDLLPath)

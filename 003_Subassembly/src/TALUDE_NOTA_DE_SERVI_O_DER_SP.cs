@@ -96,7 +96,8 @@ namespace Subassembly
                 Assembly curAssembly = Assembly.LoadFrom(dllFile);
 
                 // The name must match the namespace and class the template produces. With
-                // throwOnError true, a mismatch raises here and ends up in the catch below.
+                // throwOnError true, a mismatch raises here and ends up in the catch below, which
+                // leaves the static constructor with the cause.
                 Type hollow = curAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.TALUDE_NOTA_DE_SERVIÇO_DER_SP", true);
 
                 _DrawMethod = hollow.GetMethod("Draw");
@@ -107,8 +108,9 @@ namespace Subassembly
                 // One instance is shared by every instance of this wrapper.
                 _subassemblyProxy = Activator.CreateInstance(hollow);
             }
-            catch (Exception)
+            catch (Exception ex)
             {
+                throw new System.ApplicationException("Failed to load the proxy assembly " + dllFile, ex);
             }
 
         }
