@@ -44,6 +44,17 @@ Public Class NotaDeServicoTabelaTests
     End Sub
 
     <Fact>
+    Public Sub ErroAoMontarORelatorioMostraSuaCausa()
+        ' One section of 60 points on code Top, more columns than a block's table holds.
+        Dim pontos = String.Join("", Enumerable.Range(0, 60).Select(Function(i) $"<Point offset=""{i - 30}"" elevation=""100""/>"))
+        Dim xml = "<Drawing><Alignment name=""E"" easting=""0"" northing=""0"" azimuth=""90"" increment=""20""><Tangent length=""100""/>" &
+                  "<SampleLineGroup name=""G""><SampleLine name=""S20"" station=""20""/></SampleLineGroup></Alignment><Corridor name=""C""><Baseline alignment=""E"">" &
+                  $"<Section station=""20"">{pontos}<Link codes=""Top"" points=""{String.Join(" ", Enumerable.Range(1, 60))}""/></Section></Baseline></Corridor></Drawing>"
+        Run(xml, "1+00.00", "1+00.00")
+        Assert.Equal({New IndexOutOfRangeException().Message}, Messages)
+    End Sub
+
+    <Fact>
     Public Sub FaixaVaziaOuSemCorredorNaoGeraRelatorio()
         Assert.Null(Run(IO.File.ReadAllText(Example), "3+10.00", "1+00.00"))
         Assert.Equal({"The StartStation Value is out of range"}, Messages)

@@ -208,8 +208,12 @@ Public Class frmNotaDeServico
                 Exit Sub
             End If
 
-            ' The blocks start at row 4, under the title.
-            ReportWriter.AppendReportNotaDeServicoCanal(oCorridor, oBaseline, oSampleLineGroup, g_StartStation, g_EndStation, g_reportFileName, sCodeName, 4)
+            ' The blocks start at row 4, under the title. Text that is not a row number is an error.
+            sTmp = ReportWriter.AppendReportNotaDeServicoCanal(oCorridor, oBaseline, oSampleLineGroup, g_StartStation, g_EndStation, g_reportFileName, sCodeName, 4)
+            If Not IsNumeric(sTmp) Then
+                MsgBox(sTmp)
+                Exit Sub
+            End If
 
             OpenFileByDefaultBrowser(g_reportFileName)
 

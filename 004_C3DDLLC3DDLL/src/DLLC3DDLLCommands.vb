@@ -83,8 +83,10 @@ Public Class DLLC3DDLLCommands
             oKey = oHive.OpenSubKey(Key)
 
             'If key not found return empty value
-            If Not oKey Is Nothing Then _
-               sTemp = oKey.GetValue(ValueName)
+            If Not oKey Is Nothing Then
+                sTemp = oKey.GetValue(ValueName)
+                oKey.Close()
+            End If
 
         Catch exErr As System.Exception
             ErrInfo = exErr.Message

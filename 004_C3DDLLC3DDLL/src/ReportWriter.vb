@@ -191,10 +191,9 @@ Public Module ReportWriter
                 Dim largura As Double
                 Dim altura As Double
 
-                ' Converts pixels at 96 per inch to points at 72 per inch: 640 pixels become 480
-                ' points.
-                largura = pics.Item(1).Width * 72 / 96
-                altura = pics.Item(1).Height * 72 / 96
+                ' The picture's size is already in points, the unit of the row height.
+                largura = pics.Item(1).Width
+                altura = pics.Item(1).Height
 
                 ' The height is capped at 400 points. With the 8-point margin the row is 408
                 ' points, inside Excel's 409-point row height limit.
@@ -290,7 +289,7 @@ Public Module ReportWriter
                     xrange.FormulaR1C1 = DataExtractorVerticalPorEstaca.matrizDadosFinais(i, j)
                     xrange.Font.Size = 10                           ' tamanho fonte 10
                     xrange.Font.Name = "Arial Unicode MS"
-                    xrange.NumberFormat = "#.##0,0000"  'Formatacao como número
+                    xrange.NumberFormat = "#,##0.0000"  'Formatacao como número
 
                     If j = 0 Then ' formata a primeira coluna para centralizado
                         xrange.HorizontalAlignment = 3
@@ -507,7 +506,7 @@ Public Module ReportWriter
                         Case 0, 5, 6
                             xrange.NumberFormat = "0" 'Formatacao como número     
                         Case 3, 4, 7, 8, 9 'demais colunas
-                            xrange.NumberFormat = "#.##0,0000" 'Formatacao como número
+                            xrange.NumberFormat = "#,##0.0000" 'Formatacao como número
                     End Select
 
                 Next
@@ -594,7 +593,7 @@ Public Module ReportWriter
                     xrange.FormulaR1C1 = DataExtractorHorizontalPorEstaca.matrizDadosFinais(i, j)
                     xrange.Font.Size = 10                           ' tamanho fonte 10
                     xrange.Font.Name = "Arial Unicode MS"
-                    xrange.NumberFormat = "#.##0,0000"  'Formatacao como número
+                    xrange.NumberFormat = "#,##0.0000"  'Formatacao como número
 
                     If j = 0 Then ' formata a primeira coluna para centralizado
                         xrange.HorizontalAlignment = 3
@@ -783,7 +782,7 @@ Public Module ReportWriter
                         Case 1
                             'Não altera o formato
                         Case 3, 5, 6, 7, 8, 9 'demais colunas
-                            xrange.NumberFormat = "#.##0,0000"  'Formatacao como número
+                            xrange.NumberFormat = "#,##0.0000"  'Formatacao como número
                     End Select
                 Next
             Next
@@ -966,9 +965,9 @@ Public Module ReportWriter
                         Case 1, 3
                             xrange.NumberFormat = "0" 'Formatacao como número
                         Case 5, 6, 7, 8, 10, 12, 13 'demais colunas
-                            xrange.NumberFormat = "#.##0,000"  'Formatacao como número
+                            xrange.NumberFormat = "#,##0.000"  'Formatacao como número
                         Case 9
-                            xrange.NumberFormat = "#.##0,00"  'Formatacao como número
+                            xrange.NumberFormat = "#,##0.00"  'Formatacao como número
                     End Select
                 Next
             Next
@@ -1005,7 +1004,8 @@ Public Module ReportWriter
 
     ''' <summary>
     ''' Builds one service-note block per key of g_oSlopeStakeData in the matrizExcel buffer, then
-    ''' writes the whole buffer to the sheet in one pass. On success it returns the next free row.
+    ''' writes the whole buffer to the sheet in one pass. Returns, as text, the next free row, or
+    ''' the exception message on failure.
     ''' </summary>
     Public Function AppendReportNotaDeServicoCanal(ByVal oCorridor As AeccCorridor,
                                                     ByVal oBaseline As AeccBaseline,
@@ -1014,7 +1014,7 @@ Public Module ReportWriter
                                                ByVal stationEnd As Double,
                                                ByVal rptName As String,
                                                ByVal sCodeName As String,
-                                               ByVal lastrow As Long) As Long
+                                               ByVal lastrow As Long) As String
 
 
         Dim oXLApp As Microsoft.Office.Interop.Excel.Application
@@ -1029,6 +1029,7 @@ Public Module ReportWriter
             ' buffer too, since a previous call's cells and tags would show in this report.
             matrizExcelLastCol1 = 0
             matrizExcelLastCol2 = 0
+            matrizExcelLastLin = 0
             Array.Clear(matrizExcel, 0, matrizExcel.Length)
 
             'Create instance of Excel
@@ -1564,9 +1565,9 @@ Public Module ReportWriter
                     ' decimals.
                     matrizExcel(lin, col, 0) = matrizExcel(lin, col, 0).Replace(".", ",")
                     If matrizExcel(lin, col, 1) = "E" Then
-                        .NumberFormat = "#.##0"
+                        .NumberFormat = "#,##0"
                     Else
-                        .NumberFormat = "#.##0,000"
+                        .NumberFormat = "#,##0.000"
                     End If     'Formatacao como número 
                 End If
                 .FormulaR1C1 = matrizExcel(lin, col, 0)

@@ -568,9 +568,9 @@ Module Util
         Next
 
         If existeMais Then
-            ' The length tamanho - posicaoMais leaves out the last character of valor; for text
-            ' such as "ListViewSubItem: {12+005.000}" that character is the closing brace.
-            parte2 = Mid(valor, posicaoMais, tamanho - posicaoMais)
+            ' The rest of valor after "+"; Val stops at a closing brace, so
+            ' "ListViewSubItem: {12+005.000}" and "12+005.000" both give 5.
+            parte2 = Mid(valor, posicaoMais)
         End If
 
         ' Val reads up to the first character it cannot parse and always takes a period as the
