@@ -56,6 +56,8 @@ Namespace Autodesk.AECC.Interop.Land
     Friend Class AlignSegment
         Public Kind As String
         Public StartSta, Length, E0, N0, Az0, K0, K1 As Double
+        ''' <summary>Creation order of the entity this element begins (the drawing's `created`).</summary>
+        Public Created As Double
 
         Public Function AzimuthAt(ByVal l As Double) As Double
             Return Az0 + K0 * l + (K1 - K0) * l * l / (2 * Length)
@@ -366,7 +368,7 @@ Namespace Autodesk.AECC.Interop.Land
             Dim az As Double = Attr(Xml, "azimuth", 0) * Math.PI / 180, sta As Double = Attr(Xml, "station", 0)
             For i As Integer = 0 To els.Count - 1
                 Dim x As XmlElement = els(i)
-                Dim g As New AlignSegment With {.Kind = x.Name, .StartSta = sta, .Length = Attr(x, "length", 0), .E0 = e, .N0 = n, .Az0 = az}
+                Dim g As New AlignSegment With {.Kind = x.Name, .StartSta = sta, .Length = Attr(x, "length", 0), .E0 = e, .N0 = n, .Az0 = az, .Created = Attr(x, "created", i)}
                 Dim sgn As Double = If(x.GetAttribute("side").ToLower = "left", -1, 1)
                 If x.Name = "Arc" Then
                     g.K0 = sgn / Attr(x, "radius", 0) : g.K1 = g.K0
@@ -482,9 +484,10 @@ Namespace Autodesk.AECC.Interop.Land
             End Get
         End Property
 
+        ''' <summary>The entities in the order they were created, as Civil 3D keeps them.</summary>
         Public ReadOnly Property Entities As AeccAlignmentEntities
             Get
-                Return New AeccAlignmentEntities(EntityList)
+                Return New AeccAlignmentEntities(EntityList.OrderBy(Function(x) x.Segs(0).Created).ToList())
             End Get
         End Property
 

@@ -97,6 +97,13 @@ Public Class HorizontalTests
     End Sub
 
     <Fact>
+    Public Sub PITableKeepsEachPIWithItsTangentWhateverOrderTheyWereCreatedIn()
+        Dim rows = Table(ExecuteReport(Drawing.Replace("<Tangent length=""200""/>", "<Tangent length=""200"" created=""-1""/>"), "HORIZONTAL", "RelAlinhamentoHorizontal.xls", Nothing), "TCT")
+        Dim t = 300 * Math.Tan(D / 2), pc = Tct(150)
+        Near(pc(0) + t * Math.Cos(A0), rows(4)(2)) : Near(pc(1) + t * Math.Sin(A0), rows(5)(2))
+    End Sub
+
+    <Fact>
     Public Sub ComplementaryTableGivesCurveElements()
         Dim rows = Run("HORIZONTALCOMPLEMENTAR", "RelAlinhamentoHorizontalComplementar.xls", "TCT")
         Assert.Equal(3, rows.Length)
@@ -119,7 +126,8 @@ Public Class HorizontalTests
         Dim rows = Run("HORIZONTALPORESTACA", "RelHorizontalporEstaca.xls", "TCT").Skip(1).ToArray()
         ' Start, every 20 m, PC and PT; a notable point on a whole station follows that station.
         Assert.Equal({"0+0.000 ", "7+10.000 PC", "15+0.000 PT", "25+0.000 "}, rows.Select(Function(r) r(0)).Where(Function(l) Sta(l) Mod 20 <> 0 Or l.EndsWith("T") Or Sta(l) = 0).Distinct().Concat({rows.Last()(0)}))
-        Assert.Equal(Enumerable.Range(0, 26).Select(Function(i) i * 20.0).Concat({150.0, 300.0, 500.0}).OrderBy(Function(x) x), rows.Select(Function(r) Sta(r(0))))
+        ' The end, on a whole station, is listed once.
+        Assert.Equal(Enumerable.Range(0, 26).Select(Function(i) i * 20.0).Concat({150.0, 300.0}).OrderBy(Function(x) x), rows.Select(Function(r) Sta(r(0))))
         For Each r In rows
             Dim p = Tct(Sta(r(0)))
             Near(p(0), r(1)) : Near(p(1), r(2))
@@ -195,6 +203,8 @@ Public Class HorizontalTests
         Next
         Assert.Equal(1234.5, CDbl(Fn("Util", "valorEstaca", "ListViewSubItem: {61+14.500}", tct)))
         Assert.Equal(1220.0, CDbl(Fn("Util", "valorEstaca", "61", tct)))
+        ' The remainder as Format writes it under a decimal-comma culture.
+        Assert.Equal(1234.5, CDbl(Fn("Util", "valorEstaca", "61+14,500", tct)))
         ' Civil 3D's own station text, as GetStationStringWithEquations gives it.
         Assert.Equal(1234.5, CDbl(Fn("General", "GetRawStation", "1+234.50")))
     End Sub

@@ -43,6 +43,28 @@ Public Class HostTests
         Assert.Empty(Messages)
     End Sub
 
+    ''' <summary>With the list's selection cleared, typing into the station boxes and leaving them
+    ''' raises nothing.</summary>
+    <Theory>
+    <InlineData("HORIZONTAL")>
+    <InlineData("HORIZONTALPORESTACA")>
+    <InlineData("VERTICALPORESTACA")>
+    Public Sub StationBoxesWithNoRowSelectedRaiseNothing(command As String)
+        Dim erro As Exception = Nothing
+        RunCommand(NewDrawing(IO.File.ReadAllText(Example)), command,
+            Sub(f)
+                Try
+                    TypeRange(f, 0, Nothing, Nothing)
+                    Ctl(Of ListView)(f, "ListView").SelectedItems.Clear()
+                    TypeRange(f, -1, "1+00.00", "2+00.00")
+                Catch ex As Exception
+                    erro = ex
+                End Try
+            End Sub)
+        Assert.Null(erro)
+        Assert.Empty(Messages)
+    End Sub
+
     <Fact>
     Public Sub MenuAddsTheReportToolsOnceAndPointsThemAtThePlugin()
         AcadHost.PrepareInstall()

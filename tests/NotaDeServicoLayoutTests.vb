@@ -5,18 +5,21 @@ Imports C3DDLL.C3DDLL
 ''' template block NS_A4; what was drawn is read back from the drawing's .drawn.txt.
 ''' </summary>
 Public Class NotaDeServicoLayoutTests
-    ''' <summary>Runs the command with code Top, the range (Nothing: the baseline's) and template; the drawn lines (fields), or Nothing.</summary>
-    Private Shared Function Run(ByVal xml As String, ByVal inicio As String, ByVal fim As String, Optional ByVal template As String = "NS_A4") As String()()
+    ''' <summary>Runs the command with the code (Top unless given), the range (Nothing: the
+    ''' baseline's) and template, pressing Executar vezes times; the drawn lines (fields), or Nothing.</summary>
+    Private Shared Function Run(ByVal xml As String, ByVal inicio As String, ByVal fim As String, Optional ByVal template As String = "NS_A4", Optional ByVal vezes As Integer = 1, Optional ByVal codigo As String = "Top") As String()()
         Dim drawing = NewDrawing(xml)
         RunCommand(drawing, "NOTADESERVICO", Sub(f)
-                                                 Ctl(Of ComboBox)(f, "LinkCodeCombo").SelectedItem = "Top"
+                                                 Ctl(Of ComboBox)(f, "LinkCodeCombo").SelectedItem = codigo
                                                  If inicio IsNot Nothing Then Ctl(Of TextBox)(f, "StartStaEdit").Text = inicio
                                                  If fim IsNot Nothing Then Ctl(Of TextBox)(f, "EndStaEdit").Text = fim
                                                  Ctl(Of TextBox)(f, "TemplateEdit").Text = template
                                                  Ctl(Of TextBox)(f, "TrechoEdit").Text = "Trecho 1"
                                                  Ctl(Of TextBox)(f, "TituloProjetoEdit").Text = "Canal Norte"
                                                  Ctl(Of TextBox)(f, "PrefixoEdit").Text = "NS"
-                                                 Ctl(Of Button)(f, "ExecuteButton").PerformClick()
+                                                 For vez = 1 To vezes
+                                                     Ctl(Of Button)(f, "ExecuteButton").PerformClick()
+                                                 Next
                                              End Sub)
         Dim drawn = IO.Path.ChangeExtension(drawing, ".drawn.txt")
         Return If(IO.File.Exists(drawn), IO.File.ReadAllLines(drawn).Select(Function(l) l.Split(ControlChars.Tab)).ToArray(), Nothing)
@@ -53,6 +56,35 @@ Public Class NotaDeServicoLayoutTests
         Assert.Equal(pontos, De(drawn, "Model", "Line").Select(Function(l) l(2).Substring("StartPoint=".Length)))
         Assert.Equal(12, De(drawn, "Model", "Circle").Length)
         Assert.Equal({"1", "2", "33", "1", "2", "33", "1", "33", "1", "2", "3", "33"}, De(drawn, "Model", "MText").Select(Function(l) l.Last().Substring("TextString=".Length)))
+    End Sub
+
+    <Fact>
+    Public Sub SegundaExecucaoReusaAsFolhas()
+        Dim drawn = Run(IO.File.ReadAllText(Example), "2+00.00", "3+00.00", vezes:=2)
+        Assert.Empty(Messages)
+        Assert.Equal({"Model", "Layout1", "NS_SL-40", "NS_SL-60"}, drawn.Where(Function(l) l(0) = "Layout").Select(Function(l) l(1)))
+        For Each folha In {"NS_SL-40", "NS_SL-60"}
+            Assert.Single(De(drawn, folha, "PViewport"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LinhaSemVistaDeSecaoFicaSemFolhaEAsOutrasSeguem()
+        Dim xml = Larguras(50, 50, 50, 50)
+        For Each sem In {"L0", "L2"}
+            xml = Text.RegularExpressions.Regex.Replace(xml, "(<SampleLine name=""" & sem & """[^>]*>)<SectionView[^>]*/>", "$1")
+        Next
+        Dim drawn = Run(xml, Nothing, Nothing)
+        Assert.Empty(Messages)
+        Assert.Equal({"NS_L1", "NS_L3"}, drawn.Where(Function(l) l(0) = "Layout" AndAlso l(1).StartsWith("NS_")).Select(Function(l) l(1)))
+    End Sub
+
+    <Fact>
+    Public Sub LinhaSemPontoDoCodigoFicaSemFolha()
+        ' Datum, the first code listed, links points of the section at 20 only.
+        Dim drawn = Run(IO.File.ReadAllText(Example), Nothing, Nothing, codigo:="Datum")
+        Assert.Empty(Messages)
+        Assert.Equal({"NS_SL-20"}, drawn.Where(Function(l) l(0) = "Layout" AndAlso l(1).StartsWith("NS_")).Select(Function(l) l(1)))
     End Sub
 
     ''' <summary>A drawing whose sample lines' sections span the given widths, one level link Top each.</summary>
@@ -97,10 +129,11 @@ Public Class NotaDeServicoLayoutTests
 
     <Fact>
     Public Sub EscalaPelaLarguraDaSecao()
-        Dim drawn = Run(Larguras(50, 50.5, 120, 180, 240), Nothing, Nothing)
-        Assert.Equal({"CustomScale=5", "CustomScale=2", "CustomScale=2", "CustomScale=1.3333", "CustomScale=1"},
+        ' Wider than 240 (the first sheet here) is drawn at 1:1000 too.
+        Dim drawn = Run(Larguras(300, 50, 50.5, 120, 180, 240), Nothing, Nothing)
+        Assert.Equal({"CustomScale=1", "CustomScale=5", "CustomScale=2", "CustomScale=2", "CustomScale=1.3333", "CustomScale=1"},
                      drawn.Where(Function(l) l(0).StartsWith("NS_") AndAlso l(1) = "PViewport").Select(Function(l) l(5)))
-        Assert.Equal({"TextString=1:200", "TextString=1:500", "TextString=1:500", "TextString=1:750", "TextString=1:1000"},
+        Assert.Equal({"TextString=1:1000", "TextString=1:200", "TextString=1:500", "TextString=1:500", "TextString=1:750", "TextString=1:1000"},
                      drawn.Where(Function(l) l(0).StartsWith("NS_") AndAlso l(1) = "MText" AndAlso l(4) = "Height=2").Select(Function(l) l.Last()))
     End Sub
 

@@ -61,10 +61,10 @@ Public Module TestSupport
         Return CType(f.Controls.Find(name, True).Single(), T)
     End Function
 
-    ''' <summary>Selects row index and types start and end stations (Nothing: left as listed)
-    ''' into the form's boxes.</summary>
+    ''' <summary>Selects row index (-1: the selection is left as it is) and types start and end
+    ''' stations (Nothing: left as listed) into the form's boxes.</summary>
     Public Sub TypeRange(ByVal f As Form, ByVal index As Integer, ByVal start As String, ByVal [end] As String)
-        Ctl(Of ListView)(f, "ListView").Items(index).Selected = True
+        If index >= 0 Then Ctl(Of ListView)(f, "ListView").Items(index).Selected = True
         For Each box In {Tuple.Create("EndStaEdit", [end]), Tuple.Create("StartStaEdit", start)}
             If box.Item2 Is Nothing Then Continue For
             Dim t = Ctl(Of TextBox)(f, box.Item1)

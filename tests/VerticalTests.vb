@@ -92,6 +92,22 @@ Public Class VerticalTests
         Assert.Equal({"74+07.25 ", "101"}, rows.Last())
     End Sub
 
+    ' Meio starts at 90, inside the curve from 50 to 200 (its PT in the profile, its PC not), and is
+    ' listed before Greide, which starts with the alignment.
+    Private Const CurvaNoInicio As String =
+        "<Drawing><Alignment name=""C"" easting=""500000"" northing=""7500000"" azimuth=""0"" increment=""20"">" &
+        "<Tangent length=""50""/><Arc radius=""300"" length=""150""/><Tangent length=""200""/>" &
+        "<Profile name=""Meio""><PVI station=""90"" elevation=""100""/><PVI station=""400"" elevation=""103""/></Profile>" &
+        "<Profile name=""Greide""><PVI station=""0"" elevation=""100""/><PVI station=""400"" elevation=""104""/></Profile></Alignment></Drawing>"
+
+    <Fact>
+    Public Sub StationReportLabelsACurveOpenAtTheProfileStartOnThatProfilesStartRowOnly()
+        Dim report = ExecuteReport(CurvaNoInicio, "VERTICALPORESTACA", "RelVerticalporEstaca.xls", Nothing)
+        Dim tabela = Function(nome As String) TableFrom(report, Array.FindIndex(report, Function(r) r(0) = nome) + 3).Select(Function(r) r(0))
+        Assert.Equal({"4+10.000 PC", "5+0.000 "}, tabela("Meio").Take(2))
+        Assert.Equal("0+0.000 ", tabela("Greide").First())
+    End Sub
+
     <Fact>
     Public Sub StationReportListsTheFirstWholeStationAfterTheStart()
         Dim rows = Run("VERTICALPORESTACA", "RelVerticalporEstaca.xls", 2, xml:=Inside)

@@ -216,9 +216,9 @@ Partial Public Class frmAlinhamentoHorizontal
         Try
 
 
-            Dim selItem As ListViewItem = ListView.SelectedItems.Item(0)
+            Dim selItem As ListViewItem = If(ListView.SelectedItems.Count > 0, ListView.SelectedItems.Item(0), Nothing)
             If g_oAlignment Is Nothing Or selItem Is Nothing Then
-                StartStaEdit.Text = ""
+                EndStaEdit.Text = ""
                 Exit Sub
             End If
             Dim stationVal As Double
@@ -250,7 +250,7 @@ Partial Public Class frmAlinhamentoHorizontal
 
 
     Private Sub EndStaEdit_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles EndStaEdit.TextChanged
-        Dim items As ListViewItem = ListView.SelectedItems.Item(0)
+        Dim items As ListViewItem = If(ListView.SelectedItems.Count > 0, ListView.SelectedItems.Item(0), Nothing)
         If Not items Is Nothing Then
             ' Index 4 is nStationEndIndex. The end-station edit is mirrored into the selected row.
             items.SubItems.Item(4).Text = EndStaEdit.Text
@@ -271,7 +271,7 @@ Partial Public Class frmAlinhamentoHorizontal
     Private Sub StartStaEdit_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles StartStaEdit.LostFocus
         Try
 
-            Dim selItem As ListViewItem = ListView.SelectedItems.Item(0)
+            Dim selItem As ListViewItem = If(ListView.SelectedItems.Count > 0, ListView.SelectedItems.Item(0), Nothing)
             If g_oAlignment Is Nothing Or selItem Is Nothing Then
                 StartStaEdit.Text = ""
                 Exit Sub
@@ -305,7 +305,7 @@ Partial Public Class frmAlinhamentoHorizontal
 
     Private Sub StartStaEdit_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles StartStaEdit.TextChanged
         Try
-            Dim items As ListViewItem = ListView.SelectedItems.Item(0)
+            Dim items As ListViewItem = If(ListView.SelectedItems.Count > 0, ListView.SelectedItems.Item(0), Nothing)
             If Not items Is Nothing Then
                 ' Index 3 is nStationStartIndex.
                 items.SubItems.Item(3).Text = StartStaEdit.Text
@@ -446,12 +446,12 @@ Partial Public Class frmAlinhamentoHorizontal
     End Sub
 
     Private Sub ListView_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListView.SelectedIndexChanged
-        ' This event also fires when the selection is cleared. With no selected item, each Item(0)
-        ' call fails and is skipped.
+        ' This event also fires when the selection is cleared. With no selected item the station
+        ' edits are disabled, and each Item(0) call fails and is skipped.
         On Error Resume Next
 
-        StartStaEdit.Enabled = True
-        EndStaEdit.Enabled = True
+        StartStaEdit.Enabled = ListView.SelectedItems.Count > 0
+        EndStaEdit.Enabled = ListView.SelectedItems.Count > 0
 
 
         ' Setting Text fires TextChanged, which writes the same text back into the row.

@@ -239,7 +239,7 @@ Public Class frmAlinhamentoHorizontalComplementar
             Dim dValue As Double
 
             If g_oAlignment Is Nothing Or oSelectedListViewItem Is Nothing Then
-                StartStaEdit.Text = ""
+                EndStaEdit.Text = ""
                 Exit Sub
             End If
 
@@ -463,11 +463,11 @@ Public Class frmAlinhamentoHorizontalComplementar
     End Sub
 
     Private Sub ListView_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListView.SelectedIndexChanged
-        ' SelectedIndexChanged also fires when the selection is cleared. SelectedItems.Item(0)
-        ' then throws, and the remaining lines are skipped.
+        ' SelectedIndexChanged also fires when the selection is cleared. The station edits are
+        ' then disabled, SelectedItems.Item(0) throws, and the remaining lines are skipped.
         On Error Resume Next
-        StartStaEdit.Enabled = True
-        EndStaEdit.Enabled = True
+        StartStaEdit.Enabled = ListView.SelectedItems.Count > 0
+        EndStaEdit.Enabled = ListView.SelectedItems.Count > 0
         ' Setting these texts fires the TextChanged handlers, which write the same text back into
         ' the selected row.
         StartStaEdit.Text = ListView.SelectedItems.Item(0).SubItems.Item(nStationStartIndex).Text

@@ -246,7 +246,7 @@ Public Class frmAlinhamentoVertical
 
             If g_oProfile Is Nothing Or listItem Is Nothing _
                 Then
-                StartStaEdit.Text = ""
+                EndStaEdit.Text = ""
                 Exit Sub
             End If
 
@@ -506,12 +506,13 @@ Public Class frmAlinhamentoVertical
 
     Private Sub ListView_SelectedIndexChanged(ByVal sender As System.Object, _
         ByVal e As System.EventArgs) Handles ListView.SelectedIndexChanged
-        ' SelectedIndexChanged also fires when the old item is deselected. Item(0) then fails, and
-        ' Resume Next skips those lines until the new item is selected.
+        ' SelectedIndexChanged also fires when the old item is deselected. The station edits are
+        ' then disabled, Item(0) fails, and Resume Next skips those lines until the new item is
+        ' selected.
         On Error Resume Next
 
-        StartStaEdit.Enabled = True
-        EndStaEdit.Enabled = True
+        StartStaEdit.Enabled = ListView.SelectedItems.Count > 0
+        EndStaEdit.Enabled = ListView.SelectedItems.Count > 0
 
         StartStaEdit.Text = ListView.SelectedItems.Item(0).SubItems(nStationStartIndex).Text
         EndStaEdit.Text = ListView.SelectedItems.Item(0).SubItems(nStationEndIndex).Text

@@ -226,11 +226,11 @@ Public Class frmHorizontalporEstaca
             Dim dTempStaVal As Double
             Dim oListViewItem As System.Windows.Forms.ListViewItem
 
-            oListViewItem = ListView.SelectedItems(0)
+            If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
 
             'if there is no selected alignment or error occur, just return it
             If g_oAlignment Is Nothing Or oListViewItem Is Nothing Then
-                StartStaEdit.Text = ""
+                EndStaEdit.Text = ""
                 Exit Sub
             End If
 
@@ -262,7 +262,7 @@ Public Class frmHorizontalporEstaca
     Private Sub EndStaEdit_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles EndStaEdit.TextChanged
         Try
             Dim oListViewItem As System.Windows.Forms.ListViewItem
-            oListViewItem = ListView.SelectedItems(0)
+            If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
             If Not oListViewItem Is Nothing Then
                 ' Copies the box back into the selected row as the user types, so the row always
                 ' holds the value Execute will use.
@@ -287,7 +287,7 @@ Public Class frmHorizontalporEstaca
             Dim dTempStaVal As Double
             Dim oListViewItem As System.Windows.Forms.ListViewItem
 
-            oListViewItem = ListView.SelectedItems(0)
+            If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
 
             'if there is no selected alignment or error occur, just return it
             If g_oAlignment Is Nothing Or oListViewItem Is Nothing Then
@@ -319,7 +319,7 @@ Public Class frmHorizontalporEstaca
     Private Sub StartStaEdit_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles StartStaEdit.TextChanged
         Try
             Dim oListViewItem As System.Windows.Forms.ListViewItem
-            oListViewItem = ListView.SelectedItems(0)
+            If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
             If Not oListViewItem Is Nothing Then
                 oListViewItem.SubItems(nStationStartIndex).Text = StartStaEdit.Text
             End If
@@ -463,14 +463,14 @@ Public Class frmHorizontalporEstaca
     End Sub
 
     ''' <summary>
-    ''' Runs on deselection too. Resume Next lets each line that reads SelectedItems(0) fail
-    ''' independently. The range checks compare against g_StartStation and g_EndStation, which are
-    ''' loaded here.
+    ''' Runs on deselection too, which disables the station edits. Resume Next lets each line that
+    ''' reads SelectedItems(0) fail independently. The range checks compare against g_StartStation
+    ''' and g_EndStation, which are loaded here.
     ''' </summary>
     Private Sub ListView_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ListView.SelectedIndexChanged
         On Error Resume Next
-        StartStaEdit.Enabled = True
-        EndStaEdit.Enabled = True
+        StartStaEdit.Enabled = ListView.SelectedItems.Count > 0
+        EndStaEdit.Enabled = ListView.SelectedItems.Count > 0
         StartStaEdit.Text = ListView.SelectedItems(0).SubItems(nStationStartIndex).Text
         EndStaEdit.Text = ListView.SelectedItems(0).SubItems(nStationEndIndex).Text
         g_StartStation = Util.valorEstaca(StartStaEdit.Text, g_alignArr(ListView.SelectedItems(0).Index))

@@ -222,10 +222,10 @@ Public Class frmVerticalporEstaca
         Try
 
             Dim oListViewItem As ListViewItem
-            oListViewItem = ListView.SelectedItems(0)
+            If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
 
             If (g_oProfile Is Nothing Or oListViewItem Is Nothing) Then
-                StartStaEdit.Text = ""
+                EndStaEdit.Text = ""
                 Exit Sub
             End If
 
@@ -259,7 +259,7 @@ Public Class frmVerticalporEstaca
 
         Try
             Dim oListViewItem As ListViewItem
-            oListViewItem = ListView.SelectedItems(0)
+            If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
 
             If Not (oListViewItem Is Nothing) Then
                 oListViewItem.SubItems.Item(4).Text = EndStaEdit.Text
@@ -286,7 +286,7 @@ Public Class frmVerticalporEstaca
         Try
             Dim oListViewItem As ListViewItem
             Try
-                oListViewItem = ListView.SelectedItems(0)
+                If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
 
                 If (g_oProfile Is Nothing Or oListViewItem Is Nothing) Then
                     StartStaEdit.Text = ""
@@ -328,7 +328,7 @@ Public Class frmVerticalporEstaca
 
         Try
             Dim oListViewItem As ListViewItem
-            oListViewItem = ListView.SelectedItems(0)
+            If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
 
             If Not (oListViewItem Is Nothing) Then
                 oListViewItem.SubItems.Item(3).Text = StartStaEdit.Text
@@ -469,17 +469,18 @@ Public Class frmVerticalporEstaca
     End Sub
 
     Private Sub ListView_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ListView.SelectedIndexChanged
-        ' SelectedIndexChanged also fires when the selection is cleared, and then SelectedItems(0)
-        ' throws. The resumed statements leave the previous values in place.
+        ' SelectedIndexChanged also fires when the selection is cleared, which disables the station
+        ' edits, and then SelectedItems(0) throws. The resumed statements leave the previous values
+        ' in place.
         On Error Resume Next
-        StartStaEdit.Enabled = True
-        EndStaEdit.Enabled = True
+        StartStaEdit.Enabled = ListView.SelectedItems.Count > 0
+        EndStaEdit.Enabled = ListView.SelectedItems.Count > 0
         StartStaEdit.Text = ListView.SelectedItems(0).SubItems(3).Text
         EndStaEdit.Text = ListView.SelectedItems(0).SubItems(4).Text
         g_StartStation = valorEstacaV(StartStaEdit.Text, g_profileArr(ListView.SelectedItems(0).Index))
         g_EndStation = valorEstacaV(EndStaEdit.Text, g_profileArr(ListView.SelectedItems(0).Index))
         ' g_oProfile is set last. The LostFocus handlers treat a Nothing profile as "no selection"
-        ' and clear the start box.
+        ' and clear their own box.
         g_oProfile = g_profileArr(ListView.SelectedItems(0).Index)
     End Sub
 

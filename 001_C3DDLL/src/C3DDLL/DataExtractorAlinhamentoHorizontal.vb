@@ -1293,7 +1293,7 @@ INICIO:
                         via.estacaInicial = oScsGroup.StartingStation
                         via.estacaFinal = oScsGroup.EndingStation
                         via.r = oScsGroup.Arc.Radius
-                        via.dc = oScsGroup.Arc.Delta
+                        via.dc = oScsGroup.Arc.Length
                         via.tc = oScsGroup.Arc.ExternalTangent
                         via.azimuteInicial = oScsGroup.Arc.StartDirection
                         via.azimuteFinal = oScsGroup.Arc.EndDirection
@@ -1408,13 +1408,15 @@ INICIO:
             Return retval
         End Function
         ''' <summary>
-        ''' Bubble sort of the first linhaAZM rows by start station, ascending. Each pass leaves the
-        ''' largest remaining start at position iAzimute.
+        ''' Bubble sort of the first linhaAZM rows by start station, ascending, each row moving with
+        ''' its PI. Each pass leaves the largest remaining start at position iAzimute.
         ''' </summary>
         Public Function organizaAzimute()
-            Dim variaveltemp As String
-            Dim variaveltemp2 As String
-            Dim variaveltemp3 As String
+            Dim variaveltemp As Object
+            Dim variaveltemp2 As Object
+            Dim variaveltemp3 As Object
+            Dim variaveltemp4 As Object
+            Dim variaveltemp5 As Object
             Dim iAzimute As Integer
             iAzimute = linhaAZM - 1
             While iAzimute >= 0
@@ -1423,12 +1425,18 @@ INICIO:
                         variaveltemp = matrizAzimute(x, 0)
                         variaveltemp2 = matrizAzimute(x, 1)
                         variaveltemp3 = matrizAzimute(x, 2)
+                        variaveltemp4 = matrizAzimute(x, 3)
+                        variaveltemp5 = matrizAzimute(x, 4)
                         matrizAzimute(x, 0) = matrizAzimute(x + 1, 0)
                         matrizAzimute(x, 1) = matrizAzimute(x + 1, 1)
                         matrizAzimute(x, 2) = matrizAzimute(x + 1, 2)
+                        matrizAzimute(x, 3) = matrizAzimute(x + 1, 3)
+                        matrizAzimute(x, 4) = matrizAzimute(x + 1, 4)
                         matrizAzimute(x + 1, 0) = variaveltemp
                         matrizAzimute(x + 1, 1) = variaveltemp2
                         matrizAzimute(x + 1, 2) = variaveltemp3
+                        matrizAzimute(x + 1, 3) = variaveltemp4
+                        matrizAzimute(x + 1, 4) = variaveltemp5
                     End If
                 Next
                 iAzimute = iAzimute - 1
@@ -1440,10 +1448,10 @@ INICIO:
         ''' station.
         ''' </summary>
         Public Function organizaCurva()
-            Dim variaveltemp As String
-            Dim variaveltemp2 As String
-            Dim variaveltemp3 As String
-            Dim variaveltemp4 As String
+            Dim variaveltemp As Object
+            Dim variaveltemp2 As Object
+            Dim variaveltemp3 As Object
+            Dim variaveltemp4 As Object
             Dim iCurva As Integer
             iCurva = linhaCurva - 1
             While iCurva >= 0
@@ -1471,10 +1479,10 @@ INICIO:
         ''' inner arc's start station.
         ''' </summary>
         Public Sub organizaEspiralCurvaEspiral()
-            Dim variaveltemp As String
-            Dim variaveltemp2 As String
-            Dim variaveltemp3 As String
-            Dim variaveltemp4 As String
+            Dim variaveltemp As Object
+            Dim variaveltemp2 As Object
+            Dim variaveltemp3 As Object
+            Dim variaveltemp4 As Object
             Dim iESpiral As Integer
             iESpiral = linhaSCS - 1
 
@@ -1503,9 +1511,9 @@ INICIO:
         ''' debug output.
         ''' </summary>
         Public Function organizaPIs()
-            Dim variaveltemp As String
-            Dim variaveltemp2 As String
-            Dim variaveltemp3 As String
+            Dim variaveltemp As Object
+            Dim variaveltemp2 As Object
+            Dim variaveltemp3 As Object
             Dim iCurva As Integer
             iCurva = linhaPIs - 1
             While iCurva >= 0
@@ -1535,10 +1543,10 @@ INICIO:
         ''' the PI assignment tests that label.
         ''' </summary>
         Public Function organizaPIsOK(oAlignment As AeccAlignment)
-            Dim variaveltemp As String
-            Dim variaveltemp2 As String
-            Dim variaveltemp3 As String
-            Dim variaveltemp4 As String
+            Dim variaveltemp As Object
+            Dim variaveltemp2 As Object
+            Dim variaveltemp3 As Object
+            Dim variaveltemp4 As Object
 
             Dim iCurva As Integer
             Dim staEntAtual As String

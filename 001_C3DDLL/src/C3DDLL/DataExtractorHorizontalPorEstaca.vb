@@ -340,7 +340,7 @@ Public Module DataExtractorHorizontalPorEstaca
         Dim i As Integer
 
         Dim z1, z2 As Double
-        Dim c1, c2, c3, c4 As String
+        Dim c1, c2, c3, c4 As Object
 
         ' This is a bubble sort by station in ascending order. All four columns of a row move
         ' together, so each label stays with its station and coordinates.
@@ -494,9 +494,11 @@ Public Module DataExtractorHorizontalPorEstaca
             startPC = True
         End If
 
-        ' The end row goes into the next free output row. After this, matrizDadosFinais holds rows
-        ' 0 to linhaDadosFinais - 1.
-        If fimAlinhamentoEstaca > matrizTodosPontos(linhaDadosFinais2, 0) Then
+        ' The end row goes into the next free output row when the end lies past the last point
+        ' read, compared as the start is, or when it carries a closing label, which then follows
+        ' a station at the end as notable points do. After this, matrizDadosFinais holds rows 0
+        ' to linhaDadosFinais - 1.
+        If CDbl(Format(Convert.ToDouble(fimAlinhamentoEstaca), "0.000")) > CDbl(Format(CDbl(matrizTodosPontos(linhaAuxiliar - 1, 0)), "0.000")) Or ultimoPCPTEncontrado <> "" Then
             matrizDadosFinais(linhaDadosFinais2, 0) = Util.formataEstacaExibeHorizontalPorEstaca(oAlignment, Val(fimAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) & " " & ultimoPCPTEncontrado
             matrizDadosFinais(linhaDadosFinais2, 1) = Convert.ToDouble(fimAlinhamentoNorte)
             matrizDadosFinais(linhaDadosFinais2, 2) = Convert.ToDouble(fimAlinhamentoEste)

@@ -131,11 +131,11 @@ Public Module DataExtractorNotaDeServico
         Dim oAcad As AutoCAD.Interop.AcadApplication
         oAcad = Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication
 
-        num = oAcad.ActiveDocument.PaperSpace.Count
-
         oAcad.ActiveDocument.ActiveLayout = oAcad.ActiveDocument.Layouts.Item(nome)
         oAcad.ActiveDocument.ActiveSpace = AcActiveSpace.acPaperSpace
         oAcad.ActiveDocument.ActiveLayer.Lock = False
+
+        num = oAcad.ActiveDocument.PaperSpace.Count
 
         For i = 1 To num - 1
             oAcad.ActiveDocument.MSpace = True
@@ -292,28 +292,28 @@ Public Module DataExtractorNotaDeServico
             'seleciona section line com base no pto em que o trecho comeca
             If (sampLine.Station >= stationStart And sampLine.Station <= stationEnd) Then
 
-                oSampleLines.Item(0).SectionViews.Item(0).GetBoundingBox(pontoMinimo, pontoMaximo)
-
                 sampCont = oSampleLines.Item(number).SectionViews.Count
                 sampLine.GetBoundingBox(limiteMin, limiteMax)
 
                 lastOffset = matrizPontoCota(contSecao, 190) ' pvi
                 lastElev = matrizPontoCota(contSecao, 191) 'pvi
 
-                ' Skip1 sits after the loop, so a sample line in range with no section views ends
-                ' the whole run. Later lines get no sheet.
-                If sampCont = 0 Then
-                    GoTo Skip1
+                ' A sample line in range with no section views, or no point of the code, gets no
+                ' sheet; the run goes on with the next line.
+                If sampCont = 0 Or matrizPontoCota(contSecao, 198) + matrizPontoCota(contSecao, 199) = 0 Then
+                    GoTo ProximaLinha
                 Else
+                    oSampleLines.Item(number).SectionViews.Item(0).GetBoundingBox(pontoMinimo, pontoMaximo)
+
                     ' The sum of column 194 and the negated column 195 selects the plot scale
                     ' below. For example, 30 and -25 give 55, which falls in the band for 1:500.
                     escala = matrizPontoCota(contSecao, 194) + -1 * matrizPontoCota(contSecao, 195) 'gleEsq + gleDir
 
                     makePlaceHolderRep = False
-                    nameLayout = sampLine.Name
+                    nameLayout = txtPrefixo & "_" & sampLine.Name
 
-                    ' A layout already named after the sample line is reused as it is. Otherwise a
-                    ' new one named txtPrefixo & "_" & name is created.
+                    ' A layout already named txtPrefixo & "_" & name, as an earlier run made it, is
+                    ' reused. Otherwise a new one is created.
                     For tempToggle = 0 To _
                             CInt(oAcadDoc.Layouts.count - 1)
                         If (oAcadDoc.Layouts(tempToggle).Name = _
@@ -324,8 +324,9 @@ Public Module DataExtractorNotaDeServico
                     Next tempToggle
 
                     If (Not makePlaceHolderRep) Then
-                        nameLayout = txtPrefixo & "_" & nameLayout
                         acadLayout = oAcadDoc.Layouts.Add(nameLayout)
+                    Else
+                        acadLayout = oAcadDoc.Layouts(nameLayout)
                     End If
 
                     oAcadDoc.Layouts(nameLayout).ConfigName = "DWF6 ePlot.pc3"
@@ -437,9 +438,8 @@ Public Module DataExtractorNotaDeServico
 
                     viewport.Document.Activate()
                     ' oScale is the viewport custom scale, 1000 divided by the scale denominator:
-                    ' 1:200 gives 5, 1:500 gives 2, 1:750 gives 4/3 and 1:1000 gives 1. For escala
-                    ' above 240 no branch runs, so oScale and txtEscala keep the previous sheet's
-                    ' values, or 0 and Nothing on the first sheet.
+                    ' 1:200 gives 5, 1:500 gives 2, 1:750 gives 4/3 and 1:1000 gives 1, which also
+                    ' takes every escala above 180.
                     If escala <= 50 Then
                         oScale = 5
                         txtEscala = "1:200"
@@ -449,7 +449,7 @@ Public Module DataExtractorNotaDeServico
                     ElseIf escala > 120 And escala <= 180 Then
                         oScale = 4 / 3
                         txtEscala = "1:750"
-                    ElseIf escala > 180 And escala <= 240 Then
+                    Else
                         oScale = 1
                         txtEscala = "1:1000"
                     End If
@@ -971,6 +971,7 @@ Public Module DataExtractorNotaDeServico
 
             End If
 
+ProximaLinha:
             contSecao = contSecao + 1
             number = number + 1
         Next
@@ -1138,7 +1139,8 @@ Skip1:
 
     ''' <summary>
     ''' Fills matrizPontoCota for montaLayout: one row per sample line of the group, in the group's
-    ''' order (lines out of [stationStart, stationEnd] or without a section view keep zero counts),
+    ''' order (lines out of [stationStart, stationEnd], without a section view or without a point of
+    ''' the code keep zero counts),
     ''' from the points ExtractDataNSCanal takes, each side from the axis outward. From column 0 the
     ''' left points as offset/elevation pairs, their count in 198; from two columns after them the
     ''' right points (offset 0 included), their count in 199. 190/191 the section view's lower-left
@@ -1188,7 +1190,7 @@ Skip1:
             matrizPontoCota(linha, 198) = 0
             matrizPontoCota(linha, 199) = 0
 
-            If (sampLine.Station >= stationStart And sampLine.Station <= stationEnd) And sampLine.SectionViews.Count > 0 Then
+            If (sampLine.Station >= stationStart And sampLine.Station <= stationEnd) And sampLine.SectionViews.Count > 0 And g_oSlopeStakeData.Exists(sampLine.Station) Then
                 sectionView = sampLine.SectionViews.Item(0)
                 sectionView.GetBoundingBox(pontoMinimo, pontoMaximo)
                 eixoX = pontoMinimo(0) - sectionView.OffsetLeft

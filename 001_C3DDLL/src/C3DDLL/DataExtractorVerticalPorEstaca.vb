@@ -289,6 +289,7 @@ Public Module DataExtractorVerticalPorEstaca
         controleCE = 0
         controleEC = 0
 
+        inicioAlinhamentoInsere = ""
 
         For Each oStation In oStations
 
@@ -331,10 +332,10 @@ Public Module DataExtractorVerticalPorEstaca
                     ' on row 0 itself. Then controlePC is raised so the counts balance again.
                     If controlePT > controlePC Then
                         If controlePT = 1 Then
-                            ' Both sides are formatted to three decimals and compared as text. Row
-                            ' 0 at this point is still the first regular station, because sorting
-                            ' happens later.
-                            If Format(Convert.ToDouble(inicioAlinhamentoEstaca), "0.000") < Format(Convert.ToDouble(matrizTodosPontos(0, 0)), "0.000") Then
+                            ' Both sides are rounded to three decimals and compared as numbers.
+                            ' Row 0 at this point is still the first regular station, because
+                            ' sorting happens later.
+                            If CDbl(Format(Convert.ToDouble(inicioAlinhamentoEstaca), "0.000")) < CDbl(Format(Convert.ToDouble(matrizTodosPontos(0, 0)), "0.000")) Then
                                 inicioAlinhamentoInsere = "PC"
                             Else
                                 matrizTodosPontos(0, 2) = "PC"
@@ -504,8 +505,9 @@ Public Module DataExtractorVerticalPorEstaca
         z = 0
 
         ' Fewer opening than closing points means an element was open at the profile start, so the
-        ' start row takes the opening label. Later checks win, so CE beats TE, which beats PC. If
-        ' none apply, datasheet stays Nothing and the start row ends with just a space.
+        ' start row takes the opening label. Later checks win, so CE beats TE, which beats PC. A
+        ' curve open at the start that balanced the counts labels it through
+        ' inicioAlinhamentoInsere. If none apply, the start row ends with just a space.
         If controlePC < controlePT Then datasheet = "PC"
         If controleTE < controleET Then datasheet = "TE"
         If controleCE < controleEC Then datasheet = "CE"
@@ -519,7 +521,7 @@ Public Module DataExtractorVerticalPorEstaca
         ' stationStart and stationEnd filter it, as they filter every point.
         If Convert.ToDouble(inicioAlinhamentoEstaca) < CDbl(matrizTodosPontos(0, 0)) Then
             If (CDbl(inicioAlinhamentoEstaca) >= stationStart And CDbl(inicioAlinhamentoEstaca) <= stationEnd) Then
-                matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet
+                matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet + inicioAlinhamentoInsere
                 matrizDadosFinais(0, 1) = CDbl(Convert.ToDouble(inicioAlinhamentoElevacao))
                 linhaDadosFinais = linhaDadosFinais + 1
             End If

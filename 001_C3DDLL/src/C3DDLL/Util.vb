@@ -47,6 +47,9 @@ Namespace C3DDLL
         ''' and the remainder is 1234.5 - 1220 = 14.5, giving "61+14.500".
         ''' </summary>
         Public Function formataEstacaExibeAlinhVertical(ByVal oProfile As Autodesk.AECC.Interop.Land.AeccProfile, ByVal formataValor As Double) As String
+            ' Rounded to the label's three decimals first, so a remainder that rounds up to a whole
+            ' increment advances the whole stations instead.
+            formataValor = Math.Round(formataValor, 3)
             'acha o index increment
             Dim indexIncrement As Double = oProfile.Alignment.StationIndexIncrement
             'separa as partes front e back
@@ -98,9 +101,7 @@ Namespace C3DDLL
             parte22 = formataValor - CDbl(parte1) * indexIncrement
 
             If formataValor - CDbl(parte1) * indexIncrement <> 0 Then
-                ' "#0.000" rounds to three decimals and uses the current culture's separator. A
-                ' remainder within 0.0005 of the increment prints as the full increment: 1239.9996
-                ' with increment 20 gives "61+20.000".
+                ' "#0.000" uses the current culture's separator.
                 parte2 = Format(formataValor - Val(parte1) * indexIncrement, "#0.000")
             Else
                 If parte22 < 1 Then
@@ -128,6 +129,7 @@ Namespace C3DDLL
         ''' straight from the alignment.
         ''' </summary>
         Public Function formataEstacaExibeAlinhHorizontal(ByVal oAlignment As Autodesk.AECC.Interop.Land.AeccAlignment, ByVal formataValor As Double) As String
+            formataValor = Math.Round(formataValor, 3)
             'acha o index increment
             Dim indexIncrement As Double = oAlignment.StationIndexIncrement
             'separa as partes front e back
@@ -199,6 +201,7 @@ Namespace C3DDLL
         ''' Same steps and results as formataEstacaExibeAlinhHorizontal.
         ''' </summary>
         Public Function formataEstacaExibeVerticalPorEstaca(ByVal oAlignment As Autodesk.AECC.Interop.Land.AeccAlignment, ByVal formataValor As Double) As String
+            formataValor = Math.Round(formataValor, 3)
             'acha o index increment
             Dim indexIncrement As Double = oAlignment.StationIndexIncrement
             'separa as partes front e back
@@ -270,6 +273,7 @@ Namespace C3DDLL
         ''' Same steps and results as formataEstacaExibeAlinhHorizontal.
         ''' </summary>
         Public Function formataEstacaExibeHorizontalPorEstaca(ByVal oAlignment As Autodesk.AECC.Interop.Land.AeccAlignment, ByVal formataValor As Double) As String
+            formataValor = Math.Round(formataValor, 3)
             'acha o index increment
             Dim indexIncrement As Double = oAlignment.StationIndexIncrement
             'separa as partes front e back
@@ -461,9 +465,9 @@ Namespace C3DDLL
 
             End If
 
-            ' Val reads only "." as the decimal point and stops at the first other character, so
-            ' "14,500" reads as 14.
-            Dim resultado As Double = Val(auxValor) * indexIncrement + Val(auxValor2)
+            ' Val reads only "." as the decimal point, so a remainder formatted with a decimal comma
+            ' ("14,500") is read with the comma as the point.
+            Dim resultado As Double = Val(auxValor) * indexIncrement + Val(auxValor2.Replace(",", "."))
 
             ' The Double is returned as text through implicit conversion, which follows the
             ' current culture.
