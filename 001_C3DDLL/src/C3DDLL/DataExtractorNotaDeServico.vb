@@ -976,7 +976,6 @@ ProximaLinha:
             number = number + 1
         Next
 
-Skip1:
     End Function
 
     ''' <summary>
