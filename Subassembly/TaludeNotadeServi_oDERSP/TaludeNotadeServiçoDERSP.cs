@@ -64,10 +64,7 @@ namespace Subassembly
                 sourceCodes = sourceCodes.Replace("%XamlFileName_Proxy%", "37c4fe1d326e44708a73037e8cff3298");
                 sourceCodes = sourceCodes.Replace("%Version_Proxy%", "10.4.524.0");
 
-                string winform = "System.Windows.Forms.dll";
-                string codedom = "Microsoft.CSharp.dll";
-                string mscor = "System.dll";
-                string[] assembliesReferenced = new string[] { winform, codedom, mscor};
+                string[] assembliesReferenced = new string[] { "System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll" };
 
                 // The old library is removed before compiling so a failed build cannot leave a
                 // stale file that would then be loaded.
