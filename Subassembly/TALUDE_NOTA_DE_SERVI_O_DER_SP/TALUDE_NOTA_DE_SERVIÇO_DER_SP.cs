@@ -25,8 +25,8 @@ namespace Subassembly
             string proxyDllFile = Path.Combine(parentDir, "d02b21f1294a47119da7290ec291adf3_Proxy.dll");
 
             //Generate a new temporary proxy dll, if subassembly is updated
-            string innerDir = Path.GetDirectoryName(Application.ExecutablePath);
-            string templateFile = Path.Combine(innerDir, "ProxyDllTemplate.tpl");
+            string applicationDir = Path.GetDirectoryName(Application.ExecutablePath);
+            string templateFile = Path.Combine(applicationDir, "ProxyDllTemplate.tpl");
 
             bool needRecompiling = false;
             if (!File.Exists(proxyDllFile))  //No temp dll, generate a new one
@@ -37,10 +37,10 @@ namespace Subassembly
                 {
                     //Check if the template is modified after the dll generation
                     DateTime proxyDllTime = File.GetLastWriteTime(proxyDllFile);
-                    DateTime templateDllTime = File.GetLastWriteTime(templateFile);
+                    DateTime templateTime = File.GetLastWriteTime(templateFile);
                     // Rebuilds only when the template is strictly newer than the dll. Equal
                     // timestamps keep the existing dll.
-                    if (proxyDllTime < templateDllTime)
+                    if (proxyDllTime < templateTime)
                         needRecompiling = true;
                 }
                 else
@@ -68,13 +68,7 @@ namespace Subassembly
                 sourceCode = sourceCode.Replace("%Version_Proxy%", "10.4.442.0");
  
                 //Set DLL reference here.
-                string winformDLL = "System.Windows.Forms.dll";
-                string cSharp = "Microsoft.CSharp.dll";
-                string system = "System.dll";
-                string[] dllList = new string[3];
-                dllList[0] = winformDLL;
-                dllList[1] = cSharp;
-                dllList[2] = system;
+                string[] dllList = new string[] { "System.Windows.Forms.dll", "Microsoft.CSharp.dll", "System.dll" };
 
                 // Deleted before compiling, so a failed compile leaves no dll behind and the next
                 // load retries the rebuild.
@@ -98,15 +92,15 @@ namespace Subassembly
                 // The name must match the namespace and class the template produces. With
                 // throwOnError true, a mismatch raises here and ends up in the catch below, which
                 // leaves the static constructor with the cause.
-                Type hollow = curAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.TALUDE_NOTA_DE_SERVIÇO_DER_SP", true);
+                Type subassemblyClass = curAssembly.GetType("Autodesk.SubassemblyComposer.CivilRuntime.TALUDE_NOTA_DE_SERVIÇO_DER_SP", true);
 
-                _DrawMethod = hollow.GetMethod("Draw");
-                _GetLogicalNamesMethod = hollow.GetMethod("GetLogicalNames");
-                _GetInputParametersMethod = hollow.GetMethod("GetInputParameters");
-                _GetOutputParametersMethod = hollow.GetMethod("GetOutputParameters");
+                _DrawMethod = subassemblyClass.GetMethod("Draw");
+                _GetLogicalNamesMethod = subassemblyClass.GetMethod("GetLogicalNames");
+                _GetInputParametersMethod = subassemblyClass.GetMethod("GetInputParameters");
+                _GetOutputParametersMethod = subassemblyClass.GetMethod("GetOutputParameters");
 
                 // One instance is shared by every instance of this wrapper.
-                _subassemblyProxy = Activator.CreateInstance(hollow);
+                _subassemblyProxy = Activator.CreateInstance(subassemblyClass);
             }
             catch (Exception ex)
             {
