@@ -15,7 +15,6 @@ Public Class ViaPermanente
     'Ponto de mudanca da transicao de rampa
     Public estacaInicial As Double         'estaca inicial tangente ou curva qualquer 
     Public estacaFinal As Double           'estaca final tangente ou curva qualquer 
-    'PASSO 7
     'CAMPOS
     Public tipo As String                  'campo tabela - curva simples - espiral - espiral com tangencia         
     Public lc As Double                    'comprimento da circular 
@@ -38,7 +37,6 @@ Public Class ViaPermanente
     'Todos os este inicial e final de um ponto
     Public esteInicial As Double           'este inicial da tangente = este final da tangente anterior 
     Public esteFinal As Double             'este final da tangente = este inicial da proxima tangente 
-    'PASSO 8
     'calculas as coordenadas do centro da circular - circular 
     'calcula as coordenadas inicial e finais das espirais . . . 
     'coordenada do norte inicial da circular

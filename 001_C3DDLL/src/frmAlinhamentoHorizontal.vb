@@ -16,7 +16,7 @@ Partial Public Class frmAlinhamentoHorizontal
 
     Private g_alignArr() As Object, sCaptionArr() As String
 
-    Private Sub frmHorizontalporEstaca_FormClosed(sender As System.Object, e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub frmAlinhamentoHorizontal_FormClosed(sender As System.Object, e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
 
 
         Try
@@ -33,15 +33,13 @@ Partial Public Class frmAlinhamentoHorizontal
 
     End Sub
 
-    Private Sub ReportForm_AlignStaInc_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmAlinhamentoHorizontal_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Try
 
-            Dim alignArr(4) As Object
             g_sFileName = DLLC3DDLLCommands.g_oCivilApp.Path
             Dim Doc As Autodesk.AutoCAD.ApplicationServices.Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
             Dim Db As Autodesk.AutoCAD.DatabaseServices.Database = Doc.Database
             Dim sDwgName As String = Doc.Name
-            Dim _acadDoc5 As Autodesk.AutoCAD.Interop.AcadDocument
             ' The report defaults to a fixed file name next to the drawing, and the user can
             ' change it with FileSelectionButton.
             g_reportFileName = Util.getDiretorio(sDwgName) & "RelAlinhamentoHorizontal.xls"
@@ -174,18 +172,17 @@ Partial Public Class frmAlinhamentoHorizontal
     ''' </summary>
     Private Function GetRoundedStationVal(ByVal rawVal As Double, ByVal oAlignment As AeccAlignment) As Double
         Dim calcStr As String = Util.formataEstacaExibeAlinhHorizontal(oAlignment, rawVal)
-        Dim locVal As Double = Util.valorEstaca(calcStr, oAlignment)
-        GetRoundedStationVal = locVal
+        GetRoundedStationVal = Util.valorEstaca(calcStr, oAlignment)
     End Function
 
     Private Sub HelpButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles HelpButton.Click
         Try
 
 
-            Dim hh_Index As Long = 0
+            Dim hWndCaller As Long = 0
             Dim fileName As String = General.getReportsHelpFile
-            General.ReportsHH_hWnd = General.ReportsHtmlHelp(hh_Index, fileName, 15, _
-            5790)
+            General.ReportsHH_hWnd = General.ReportsHtmlHelp(hWndCaller, fileName, General.HH_HELP_CONTEXT, _
+            General.IDH_AECC_REPORTS_CREATE_INCREMENTAL_STATIONING_REPORT_ALIGNMENTS)
 
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(ex.Message)
@@ -250,16 +247,16 @@ Partial Public Class frmAlinhamentoHorizontal
 
 
     Private Sub EndStaEdit_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles EndStaEdit.TextChanged
-        Dim items As ListViewItem = If(ListView.SelectedItems.Count > 0, ListView.SelectedItems.Item(0), Nothing)
-        If Not items Is Nothing Then
-            ' Index 4 is nStationEndIndex. The end-station edit is mirrored into the selected row.
-            items.SubItems.Item(4).Text = EndStaEdit.Text
+        Dim selItem As ListViewItem = If(ListView.SelectedItems.Count > 0, ListView.SelectedItems.Item(0), Nothing)
+        If Not selItem Is Nothing Then
+            ' The end-station edit is mirrored into the selected row.
+            selItem.SubItems.Item(nStationEndIndex).Text = EndStaEdit.Text
         End If
 
     End Sub
 
 
-    Private Sub StartStaEdit_KeyPress1(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
+    Private Sub StartStaEdit_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
 
         If Not (e.KeyChar = Chr(Keys.Back)) And (e.KeyChar < "0" Or e.KeyChar > "9") And e.KeyChar <> "." _
                 And CStr(e.KeyChar) <> "+" And CStr(e.KeyChar) <> "-" Then
@@ -305,10 +302,9 @@ Partial Public Class frmAlinhamentoHorizontal
 
     Private Sub StartStaEdit_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles StartStaEdit.TextChanged
         Try
-            Dim items As ListViewItem = If(ListView.SelectedItems.Count > 0, ListView.SelectedItems.Item(0), Nothing)
-            If Not items Is Nothing Then
-                ' Index 3 is nStationStartIndex.
-                items.SubItems.Item(3).Text = StartStaEdit.Text
+            Dim selItem As ListViewItem = If(ListView.SelectedItems.Count > 0, ListView.SelectedItems.Item(0), Nothing)
+            If Not selItem Is Nothing Then
+                selItem.SubItems.Item(nStationStartIndex).Text = StartStaEdit.Text
             End If
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(ex.Message)
@@ -335,7 +331,7 @@ Partial Public Class frmAlinhamentoHorizontal
         End Try
     End Sub
 
-    Private Sub ExecuteButton_Click1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
+    Private Sub ExecuteButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
         Try
             Dim i As Integer
             Dim errMsg As String
@@ -390,7 +386,7 @@ Partial Public Class frmAlinhamentoHorizontal
             Dim nRow As Long
             Dim oAlignment As AeccAlignment
             Dim station, stationEnd As Double
-            Dim errVal As String
+            Dim appendResult As String
             ' Row passed to the first AppendReportAlinhamentoHorizontal call. Each later call
             ' continues from the row the previous one returned.
             nRow = 4
@@ -409,15 +405,15 @@ Partial Public Class frmAlinhamentoHorizontal
                         ' the TextChanged handlers.
                         station = Util.valorEstaca(item.SubItems(nStationStartIndex).Text, oAlignment)
                         stationEnd = Util.valorEstaca(item.SubItems(nStationEndIndex).Text, oAlignment)
-                        errVal = ReportWriter.AppendReportAlinhamentoHorizontal(oAlignment, station, stationEnd, g_reportFileName, nRow)
+                        appendResult = ReportWriter.AppendReportAlinhamentoHorizontal(oAlignment, station, stationEnd, g_reportFileName, nRow)
                         ' A numeric return is the row where the next alignment starts. Any other
                         ' text is an error message and stops the report.
-                        If IsNumeric(errVal) Then
+                        If IsNumeric(appendResult) Then
 
-                            nRow = Convert.ToInt32(errVal)
+                            nRow = Convert.ToInt32(appendResult)
                         Else
 
-                            MsgBox(errVal)
+                            MsgBox(appendResult)
                             Exit Sub
                         End If
 
@@ -469,7 +465,7 @@ Partial Public Class frmAlinhamentoHorizontal
     End Sub
 
 
-    Private Sub FileSelectionButton_Click_(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
+    Private Sub FileSelectionButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
         Try
             Dim dg As New SaveFileDialog
 

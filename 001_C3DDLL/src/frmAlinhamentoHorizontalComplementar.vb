@@ -35,7 +35,7 @@ Public Class frmAlinhamentoHorizontalComplementar
         End Try
     End Sub
 
-    Private Sub ReportForm_AlignStaInc_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmAlinhamentoHorizontalComplementar_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Stops and closes the dialog before touching the drawing if the hardlock check returns a
         ' message.
         Try
@@ -47,7 +47,6 @@ Public Class frmAlinhamentoHorizontalComplementar
                 Exit Sub
             End If
 
-            Dim oArgs(4) As Object
             g_sFileName = C3DDLL.DLLC3DDLLCommands.g_oCivilApp.Path
             Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
             Dim Db As Database = doc.Database
@@ -100,7 +99,7 @@ Public Class frmAlinhamentoHorizontalComplementar
         Dim nAlignCount As Long
         Dim nIndex As Long
         Dim staInc As String
-        Dim mycontrol As ListViewItem
+        Dim sitelessItem As ListViewItem
         Dim item As ListViewItem
 
         'pega a quantidade de alinhamentos
@@ -117,19 +116,19 @@ Public Class frmAlinhamentoHorizontalComplementar
             ' The item's own text (SubItems(0)) stays empty for the checkbox column. The added
             ' sub-items therefore land at indexes 1 to 5, which match nNameIndex through the
             ' increment column.
-            mycontrol = New ListViewItem
-            mycontrol.SubItems.Add(oAlignment.Name)
-            mycontrol.SubItems.Add(oAlignment.Description)
-            mycontrol.SubItems.Add(C3DDLL.Util.formataEstacaExibeAlinhHorizontal(oAlignment, oAlignment.StartingStation))
-            mycontrol.SubItems.Add(C3DDLL.Util.formataEstacaExibeAlinhHorizontal(oAlignment, oAlignment.EndingStation))
-            mycontrol.SubItems.Add(oAlignment.StationIndexIncrement)
-            mycontrol.Checked = True
+            sitelessItem = New ListViewItem
+            sitelessItem.SubItems.Add(oAlignment.Name)
+            sitelessItem.SubItems.Add(oAlignment.Description)
+            sitelessItem.SubItems.Add(C3DDLL.Util.formataEstacaExibeAlinhHorizontal(oAlignment, oAlignment.StartingStation))
+            sitelessItem.SubItems.Add(C3DDLL.Util.formataEstacaExibeAlinhHorizontal(oAlignment, oAlignment.EndingStation))
+            sitelessItem.SubItems.Add(oAlignment.StationIndexIncrement)
+            sitelessItem.Checked = True
             ' Ticks the select-all box to match the rows, which are all added checked.
             CheckBox1.Checked = True
             g_alignArr(nIndex) = oAlignment
             nIndex = nIndex + 1
 
-            ListView.Items.Add(mycontrol)
+            ListView.Items.Add(sitelessItem)
 
         Next
 
@@ -201,17 +200,15 @@ Public Class frmAlinhamentoHorizontalComplementar
 
     Private Sub HelpButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles HelpButton.Click
         Try
-            ' HtmlHelp command that opens a topic by its numeric context id.
-            Const HH_HELP_CONTEXT = &HF
-            Dim dwDataNULL As Long
+            Dim hWndCaller As Long
             Dim strHelpFile As String
             Dim lngTopicID As Long
 
-            dwDataNULL = 0
+            hWndCaller = 0
             strHelpFile = General.getReportsHelpFile
-            lngTopicID = 5790
+            lngTopicID = General.IDH_AECC_REPORTS_CREATE_INCREMENTAL_STATIONING_REPORT_ALIGNMENTS
 
-            General.ReportsHH_hWnd = General.ReportsHtmlHelp(dwDataNULL, strHelpFile, HH_HELP_CONTEXT, lngTopicID)
+            General.ReportsHH_hWnd = General.ReportsHtmlHelp(hWndCaller, strHelpFile, General.HH_HELP_CONTEXT, lngTopicID)
         Catch exp As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(exp.Message)
         End Try
@@ -277,7 +274,7 @@ Public Class frmAlinhamentoHorizontalComplementar
     End Sub
 
 
-    Private Sub StartStaEdit_KeyPress1(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
+    Private Sub StartStaEdit_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
         If e.KeyChar <> ChrW(Keys.Back) And (e.KeyChar < "0"c Or
     e.KeyChar > "9"c) And e.KeyChar <> "."c And
     e.KeyChar <> "+" And e.KeyChar <> "-" Then
@@ -356,7 +353,7 @@ Public Class frmAlinhamentoHorizontalComplementar
     ''' g_EndStation, so the TextChanged handlers are what carry edits into the report. The first
     ''' 10% of the progress bar is for the header and 90% is shared among the checked rows.
     ''' </summary>
-    Private Sub ExecuteButton_Click1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
+    Private Sub ExecuteButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
         Try
             ' Chama conferencia de Hardlock    
             Dim msg = Util.ChecaHardLock()
@@ -481,22 +478,21 @@ Public Class frmAlinhamentoHorizontalComplementar
 
     End Sub
 
-    Private Sub FileSelectionButton_Click_(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
+    Private Sub FileSelectionButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
         Try
-            ' Local dialog, separate from the designer's SaveFileDialog1 field.
-            Dim SaveFileDialog1 As System.Windows.Forms.SaveFileDialog
+            Dim saveDialog As System.Windows.Forms.SaveFileDialog
 
-            SaveFileDialog1 = New System.Windows.Forms.SaveFileDialog
+            saveDialog = New System.Windows.Forms.SaveFileDialog
 
-            With SaveFileDialog1
+            With saveDialog
                 .DefaultExt = "xls"
                 .Title = "Select a XLS File"
                 .Filter = "XLS Files|*.XLS"
                 .FilterIndex = 1
-                .ValidateNames = 1
+                .ValidateNames = True
                 .FileName = g_reportFileName
-                If CType(.ShowDialog, System.Windows.Forms.DialogResult) Then
-                    g_reportFileName = SaveFileDialog1.FileName
+                If .ShowDialog <> DialogResult.None Then
+                    g_reportFileName = saveDialog.FileName
                     ReportFileNameEdit.Text = g_reportFileName
                 Else
                     Exit Sub

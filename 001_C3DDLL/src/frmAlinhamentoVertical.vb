@@ -34,16 +34,15 @@ Public Class frmAlinhamentoVertical
         End Try
     End Sub
 
-    Private Sub ReportForm_AlignStaInc_Load(ByVal sender As Object, _
+    Private Sub frmAlinhamentoVertical_Load(ByVal sender As Object, _
         ByVal e As System.EventArgs) Handles Me.Load
         ' Only Autodesk.AutoCAD.Runtime.Exception is caught throughout this form; other exception
         ' types pass to the caller.
         Try
-            Dim pArgList(5)
-            Dim p_model As Autodesk.AutoCAD.DatabaseServices.Database
+            Dim p_db As Autodesk.AutoCAD.DatabaseServices.Database
             Dim p_doc As Autodesk.AutoCAD.ApplicationServices.Document
             p_doc = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
-            p_model = p_doc.Database
+            p_db = p_doc.Database
 
             Dim documentName As String
             documentName = p_doc.Name
@@ -89,7 +88,7 @@ Public Class frmAlinhamentoVertical
         Dim pAlignment As AeccLandLib.AeccAlignment
         Dim pProfile As AeccLandLib.AeccProfile
 
-        Dim temp As String
+        Dim sIncrement As String
         Dim pListItem As ListViewItem
 
         Dim pSite As AeccLandLib.AeccSite
@@ -108,7 +107,7 @@ Public Class frmAlinhamentoVertical
                     ' A new item's own text is SubItems(0), the checkbox column, so the name lands
                     ' at index 1 as nNameIndex expects.
                     pListItem = New ListViewItem
-                    temp = pAlignment.StationIndexIncrement
+                    sIncrement = pAlignment.StationIndexIncrement
 
                     pListItem.SubItems.Add(pProfile.Name)
                     pListItem.SubItems.Add(pProfile.Description)
@@ -144,7 +143,7 @@ Public Class frmAlinhamentoVertical
                     If pProfile.Type = AeccLandLib.AeccProfileType.aeccProfileFinished Then
 
                         pListItem = New ListViewItem
-                        temp = pAlignment.StationIndexIncrement
+                        sIncrement = pAlignment.StationIndexIncrement
 
                         pListItem.SubItems.Add(pProfile.Name)
                         pListItem.SubItems.Add(pProfile.Description)
@@ -206,13 +205,13 @@ Public Class frmAlinhamentoVertical
     Private Sub HelpButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HelpButton.Click
         Try
             Dim helpFile As String
-            Dim value4 As Long
-            value4 = 0
+            Dim hWndCaller As Long
+            hWndCaller = 0
 
             helpFile = General.getReportsHelpFile()
 
-            General.ReportsHH_hWnd = General.ReportsHtmlHelp(value4, helpFile, _
-                15, 5792)
+            General.ReportsHH_hWnd = General.ReportsHtmlHelp(hWndCaller, helpFile, _
+                General.HH_HELP_CONTEXT, General.IDH_AECC_REPORTS_CREATE_PVI_STATION_AND_CURVE_REPORT)
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(ex.Message)
         End Try
@@ -224,7 +223,7 @@ Public Class frmAlinhamentoVertical
         'filter out invalid characters
         Try
             ' e.Handled is not set, so the key is still entered. The beep is the only feedback.
-            If e.KeyChar <> Chr(8) And (e.KeyChar < Chr(Keys.D0) Or e.KeyChar > _
+            If e.KeyChar <> Chr(Keys.Back) And (e.KeyChar < Chr(Keys.D0) Or e.KeyChar > _
                 Chr(Keys.D9)) And e.KeyChar <> "."c And e.KeyChar <> "+" And e.KeyChar <> "-" Then
                 Beep()
             End If
@@ -239,7 +238,6 @@ Public Class frmAlinhamentoVertical
         Try
             Dim newEndStation As Double
             Dim listItem As ListViewItem
-            Dim ex2 As Autodesk.AutoCAD.Runtime.Exception
             Dim ex1 As Autodesk.AutoCAD.Runtime.Exception
             If ListView.SelectedItems.Count > 0 Then listItem = ListView.SelectedItems.Item(0)
 
@@ -300,9 +298,9 @@ Public Class frmAlinhamentoVertical
         End Try
     End Sub
 
-    Private Sub StartStaEdit_KeyPress1(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
+    Private Sub StartStaEdit_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
         Try
-            If e.KeyChar <> Chr(8) And (e.KeyChar < Chr(Keys.D0) Or e.KeyChar > _
+            If e.KeyChar <> Chr(Keys.Back) And (e.KeyChar < Chr(Keys.D0) Or e.KeyChar > _
                 Chr(Keys.D9)) And e.KeyChar <> "."c And e.KeyChar <> "+" And e.KeyChar <> "-" Then
                 Beep()
             End If
@@ -318,7 +316,6 @@ Public Class frmAlinhamentoVertical
             Dim newStartSta As Double
             Dim listItem As ListViewItem
 
-            Dim ex2 As Autodesk.AutoCAD.Runtime.Exception
             Dim ex1 As Autodesk.AutoCAD.Runtime.Exception
             If ListView.SelectedItems.Count > 0 Then listItem = ListView.SelectedItems.Item(0)
 
@@ -388,7 +385,7 @@ Public Class frmAlinhamentoVertical
         End Try
     End Sub
 
-    Private Sub ExecuteButton_Click1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
+    Private Sub ExecuteButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
         Dim n_reg As Integer
         Try
             Dim listItem As ListViewItem
@@ -425,8 +422,6 @@ Public Class frmAlinhamentoVertical
 
 
             Dim txtHeader As String
-            Dim txtB As String
-            Dim txtE As String
             Dim startStation As Double
             Dim endStation As Double
 
@@ -440,10 +435,10 @@ Public Class frmAlinhamentoVertical
             End If
 
             ProgressBar.Value = 10
-            Dim seq As Long
+            Dim nRow As Long
             ' Starting sequence handed to the writer. Each append returns the next value as
             ' numeric text, and any non-numeric return is an error message that stops the run.
-            seq = 4
+            nRow = 4
             For i = 0 To ListView.Items.Count - 1 Step 1
 
                 listItem = ListView.Items(i)
@@ -457,18 +452,16 @@ Public Class frmAlinhamentoVertical
 
                     If (Not (profile Is Nothing)) Then
 
-                        txtB = valorEstacaV(listItem.SubItems(nStationStartIndex).Text, profile)
-                        startStation = CDbl(txtB)
+                        startStation = CDbl(valorEstacaV(listItem.SubItems(nStationStartIndex).Text, profile))
 
-                        txtE = valorEstacaV(listItem.SubItems(nStationEndIndex).Text, profile)
-                        endStation = CDbl(txtE)
+                        endStation = CDbl(valorEstacaV(listItem.SubItems(nStationEndIndex).Text, profile))
 
 
-                        reportLine = ReportWriter.AppendReportAlinhamentoVertical(profile, startStation, endStation, g_reportFileName, seq)
+                        reportLine = ReportWriter.AppendReportAlinhamentoVertical(profile, startStation, endStation, g_reportFileName, nRow)
 
 
                         If (IsNumeric(reportLine)) Then
-                            seq = Convert.ToInt32(reportLine)
+                            nRow = Convert.ToInt32(reportLine)
                         Else
                             MsgBox(reportLine)
                             Exit Sub
@@ -527,7 +520,7 @@ Public Class frmAlinhamentoVertical
     End Sub
 
 
-    Private Sub FileSelectionButton_Click_(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
+    Private Sub FileSelectionButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
         Dim oFileSaver As New SaveFileDialog()
 
         With oFileSaver

@@ -44,7 +44,7 @@ Public Class frmHorizontalporEstaca
         End Try
     End Sub
 
-    Private Sub ReportForm_AlignStaInc_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub frmHorizontalporEstaca_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Try
             'Check ReportsHardLock
             Dim mensagem As String
@@ -61,7 +61,6 @@ Public Class frmHorizontalporEstaca
 
 
 
-            Dim args(4) As Object
             g_sFileName = DLLC3DDLLCommands.g_oCivilApp.Path
             '===================================================================================
 
@@ -105,7 +104,7 @@ Public Class frmHorizontalporEstaca
         Dim lAlignIndex As Long
         Dim stA As AeccAlignment
         Dim oSite As AeccSite
-        Dim sCurrentText As String
+        Dim sIncrement As String
         Dim oListViewItem As System.Windows.Forms.ListViewItem
 
         ' A drawing with no sites and no siteless alignments leaves the list empty. Execute then
@@ -121,7 +120,7 @@ Public Class frmHorizontalporEstaca
         ReDim Preserve g_alignArr(lAlignCnt)
 
         For Each stA In DLLC3DDLLCommands.g_oAeccDoc.AlignmentsSiteless
-            sCurrentText = stA.StationIndexIncrement
+            sIncrement = stA.StationIndexIncrement
             ' The item's own text is the Include column and stays empty. Each added SubItem lands
             ' at index 1 to 5, matching nNameIndex through the increment column.
             oListViewItem = New System.Windows.Forms.ListViewItem
@@ -146,7 +145,7 @@ Public Class frmHorizontalporEstaca
 
             For Each stA In oSite.Alignments
                 oListViewItem = New System.Windows.Forms.ListViewItem
-                sCurrentText = stA.StationIndexIncrement
+                sIncrement = stA.StationIndexIncrement
                 oListViewItem.SubItems.Add(stA.Name)
                 oListViewItem.SubItems.Add(stA.Description)
                 ' Site alignments show stations through the alignment's equation-aware string.
@@ -203,9 +202,9 @@ Public Class frmHorizontalporEstaca
     End Function
     Private Sub HelpButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles HelpButton.Click
         Try
-            Dim varIncidorAba As Long = 0
+            Dim hWndCaller As Long = 0
             Dim varCaminhoChm As String = General.getReportsHelpFile()
-            General.ReportsHH_hWnd = General.ReportsHtmlHelp(varIncidorAba, varCaminhoChm, &HF, &H166E)
+            General.ReportsHH_hWnd = General.ReportsHtmlHelp(hWndCaller, varCaminhoChm, General.HH_HELP_CONTEXT, &H166E)
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(ex.Message)
         End Try
@@ -214,7 +213,7 @@ Public Class frmHorizontalporEstaca
     Private Sub EndStaEdit_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles EndStaEdit.KeyPress
         Try
             ' This only beeps. e.Handled is never set, so the key still reaches the text box.
-            If (e.KeyChar <> Microsoft.VisualBasic.ChrW(Keys.Back)) And (e.KeyChar < Microsoft.VisualBasic.ChrW(Keys.D0)) Or (e.KeyChar > Microsoft.VisualBasic.ChrW(Keys.D9)) And (e.KeyChar <> Microsoft.VisualBasic.ChrW(Keys.Delete)) And (CStr(e.KeyChar) <> "+") And (CStr(e.KeyChar) <> "-") Then Beep()
+            If (e.KeyChar <> Microsoft.VisualBasic.ChrW(Keys.Back)) And (e.KeyChar < Microsoft.VisualBasic.ChrW(Keys.D0)) Or (e.KeyChar > Microsoft.VisualBasic.ChrW(Keys.D9)) And (e.KeyChar <> "."c) And (CStr(e.KeyChar) <> "+") And (CStr(e.KeyChar) <> "-") Then Beep()
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(ex.Message)
         End Try
@@ -274,9 +273,9 @@ Public Class frmHorizontalporEstaca
         End Try
     End Sub
 
-    Private Sub StartStaEdit_KeyPress1(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
+    Private Sub StartStaEdit_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
         Try
-            If (e.KeyChar <> Microsoft.VisualBasic.ChrW(Keys.Back)) And (e.KeyChar < Microsoft.VisualBasic.ChrW(Keys.D0)) Or (e.KeyChar > Microsoft.VisualBasic.ChrW(Keys.D9)) And (e.KeyChar <> Microsoft.VisualBasic.ChrW(Keys.Delete)) And (CStr(e.KeyChar) <> "+") And (CStr(e.KeyChar) <> "-") Then Beep()
+            If (e.KeyChar <> Microsoft.VisualBasic.ChrW(Keys.Back)) And (e.KeyChar < Microsoft.VisualBasic.ChrW(Keys.D0)) Or (e.KeyChar > Microsoft.VisualBasic.ChrW(Keys.D9)) And (e.KeyChar <> "."c) And (CStr(e.KeyChar) <> "+") And (CStr(e.KeyChar) <> "-") Then Beep()
         Catch ex As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(ex.Message)
         End Try
@@ -354,7 +353,7 @@ Public Class frmHorizontalporEstaca
     ''' alignment at a time, and finally opens the file. Any error message from the writer stops the
     ''' run, leaving the file partly written.
     ''' </summary>
-    Private Sub ExecuteButton_Click1(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
+    Private Sub ExecuteButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
         Try
             '2008
             'Check ReportsHardLock
@@ -392,7 +391,7 @@ Public Class frmHorizontalporEstaca
             ' rather than an error, and the value is never applied.
             lProgressBarIncrement = 90 / lItemCount
             Dim stA As AeccAlignment
-            Dim dStarSta As Double
+            Dim dStartSta As Double
             Dim dEndSta As Double
             Dim oListViewItem As System.Windows.Forms.ListViewItem
             Dim lCurrentRow As Long
@@ -426,10 +425,10 @@ Public Class frmHorizontalporEstaca
                     If Not stA Is Nothing Then
                         ' Stations are read back from the row's text, so edits made through the
                         ' station boxes are what get reported.
-                        dStarSta = Util.valorEstaca(oListViewItem.SubItems(nStationStartIndex).Text, stA)
+                        dStartSta = Util.valorEstaca(oListViewItem.SubItems(nStationStartIndex).Text, stA)
                         dEndSta = Util.valorEstaca(oListViewItem.SubItems(nStationEndIndex).Text, stA)
 
-                        sAppendResult = ReportWriter.AppendReportHorizontalPorEstaca(stA, dStarSta, dEndSta, g_reportFileName, lCurrentRow)
+                        sAppendResult = ReportWriter.AppendReportHorizontalPorEstaca(stA, dStartSta, dEndSta, g_reportFileName, lCurrentRow)
                         ' A numeric result is the next row. Any other text is an error message
                         ' from the writer.
                         If IsNumeric(sAppendResult) Then
@@ -478,7 +477,7 @@ Public Class frmHorizontalporEstaca
         g_oAlignment = g_alignArr(ListView.SelectedItems(0).Index)
     End Sub
 
-    Private Sub FileSelectionButton_Click_(ByVal sender As Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
+    Private Sub FileSelectionButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
         Try
             Dim odlg As New SaveFileDialog
             With odlg

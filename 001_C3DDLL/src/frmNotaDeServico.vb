@@ -157,8 +157,8 @@ Public Class frmNotaDeServico
     End Sub
 
     Private Sub FileSelectionButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
-        Dim oForm As New SaveFileDialog
-        With oForm
+        Dim saveDialog As New SaveFileDialog
+        With saveDialog
             .DefaultExt = "xls"
             .Title = "Select a XLS File"
             .Filter = "XLS Files|*.XLS"

@@ -34,7 +34,7 @@ Public Class frmVerticalporEstaca
     End Sub
 
 
-    Private Sub ReportForm_AlignStaInc_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmVerticalporEstaca_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try
 
@@ -47,7 +47,6 @@ Public Class frmVerticalporEstaca
                 Exit Sub
             End If
 
-            Dim vtObj(5) As Object
 
             Dim acDoc As Autodesk.AutoCAD.ApplicationServices.Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
             Dim acCurDb As Autodesk.AutoCAD.DatabaseServices.Database = acDoc.Database
@@ -68,12 +67,12 @@ Public Class frmVerticalporEstaca
             GetCaptions()
 
             ' Create 6 ListView columns. 
-            ListView.Columns.Add(sCaptionArr(0), 40, HorizontalAlignment.Left)
-            ListView.Columns.Add(sCaptionArr(1), 100, HorizontalAlignment.Left)
-            ListView.Columns.Add(sCaptionArr(2), 100, HorizontalAlignment.Left)
-            ListView.Columns.Add(sCaptionArr(3), 80, HorizontalAlignment.Left)
-            ListView.Columns.Add(sCaptionArr(4), 80, HorizontalAlignment.Left)
-            ListView.Columns.Add(sCaptionArr(5), 80, HorizontalAlignment.Left)
+            ListView.Columns.Add(sCaptionArr(nIncludeIndex), 40, HorizontalAlignment.Left)
+            ListView.Columns.Add(sCaptionArr(nNameIndex), 100, HorizontalAlignment.Left)
+            ListView.Columns.Add(sCaptionArr(nDescriptionIndex), 100, HorizontalAlignment.Left)
+            ListView.Columns.Add(sCaptionArr(nStationStartIndex), 80, HorizontalAlignment.Left)
+            ListView.Columns.Add(sCaptionArr(nStationEndIndex), 80, HorizontalAlignment.Left)
+            ListView.Columns.Add(sCaptionArr(nAlignNameIndex), 80, HorizontalAlignment.Left)
 
             FillGrid()
 
@@ -98,17 +97,17 @@ Public Class frmVerticalporEstaca
         Dim oProfile As Autodesk.AECC.Interop.Land.AeccProfile
         Dim oSite As Autodesk.AECC.Interop.Land.AeccSite
 
-        Dim nNumAlign As Long = 0
+        Dim nNumProfiles As Long = 0
 
         For Each oAlignment In DLLC3DDLLCommands.g_oAeccDoc.AlignmentsSiteless
-            nNumAlign += oAlignment.Profiles.Count
+            nNumProfiles += oAlignment.Profiles.Count
             ' The array grows by every profile of the alignment, not only the listed ones. Its
             ' capacity therefore always stays at or above count, and unused slots stay Nothing.
-            ReDim Preserve g_profileArr(nNumAlign)
+            ReDim Preserve g_profileArr(nNumProfiles)
             For Each oProfile In oAlignment.Profiles
                 ' Only profiles of Type 2 are listed and stored, but every profile counts toward
-                ' nNumAlign.
-                If oProfile.Type = 2 Then
+                ' nNumProfiles.
+                If oProfile.Type = Autodesk.AECC.Interop.Land.AeccProfileType.aeccProfileFinished Then
                     Dim incrementStaStr As String
                     incrementStaStr = oAlignment.StationIndexIncrement
                     Dim profileItem As ListViewItem
@@ -132,10 +131,10 @@ Public Class frmVerticalporEstaca
 
         For Each oSite In DLLC3DDLLCommands.g_oAeccDb.Sites
             For Each oAlignment In oSite.Alignments
-                nNumAlign += oAlignment.Profiles.Count
-                ReDim Preserve g_profileArr(nNumAlign)
+                nNumProfiles += oAlignment.Profiles.Count
+                ReDim Preserve g_profileArr(nNumProfiles)
                 For Each oProfile In oAlignment.Profiles
-                    If oProfile.Type = 2 Then
+                    If oProfile.Type = Autodesk.AECC.Interop.Land.AeccProfileType.aeccProfileFinished Then
                         Dim profileItem As ListViewItem
                         Dim incrementStaStr As String
                         profileItem = New ListViewItem
@@ -155,7 +154,7 @@ Public Class frmVerticalporEstaca
             Next
         Next
 
-        If (nNumAlign = Nothing) Then
+        If (nNumProfiles = Nothing) Then
             Exit Sub
         End If
 
@@ -196,7 +195,7 @@ Public Class frmVerticalporEstaca
 
             Dim hWndCaller As Long = 0
             Dim sHelpFile As String = getReportsHelpFile()
-            ReportsHH_hWnd = ReportsHtmlHelp(hWndCaller, sHelpFile, 15, 5790)
+            ReportsHH_hWnd = ReportsHtmlHelp(hWndCaller, sHelpFile, HH_HELP_CONTEXT, IDH_AECC_REPORTS_CREATE_INCREMENTAL_STATIONING_REPORT_ALIGNMENTS)
 
         Catch oEx As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(oEx.Message)
@@ -207,7 +206,7 @@ Public Class frmVerticalporEstaca
         Try
             ' Beeps for any character other than a digit, backspace, ".", "+" or "-". e.Handled is
             ' not set, so the key is still entered.
-            If (Not (e.KeyChar = Microsoft.VisualBasic.ChrW(Keys.Back)) And (e.KeyChar < Chr(48) Or e.KeyChar > Chr(57))) And e.KeyChar <> "." And CStr(e.KeyChar) <> "+" And CStr(e.KeyChar) <> "-" Then
+            If (Not (e.KeyChar = Microsoft.VisualBasic.ChrW(Keys.Back)) And (e.KeyChar < Chr(Keys.D0) Or e.KeyChar > Chr(Keys.D9))) And e.KeyChar <> "." And CStr(e.KeyChar) <> "+" And CStr(e.KeyChar) <> "-" Then
                 Beep()
             End If
 
@@ -245,8 +244,8 @@ Public Class frmVerticalporEstaca
             End If
 
             g_EndStation = fNewStation
-            ' Writing the text raises EndStaEdit_TextChanged, which copies it into sub item 4.
-            ' ExecuteButton_Click1 reads the end station from there, so the edited value reaches
+            ' Writing the text raises EndStaEdit_TextChanged, which copies it into the end station column.
+            ' ExecuteButton_Click reads the end station from there, so the edited value reaches
             ' the report only through that copy.
             EndStaEdit.Text = g_oProfile.Alignment.GetStationStringWithEquations(fNewStation)
         Catch oEx As Autodesk.AutoCAD.Runtime.Exception
@@ -262,7 +261,7 @@ Public Class frmVerticalporEstaca
             If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
 
             If Not (oListViewItem Is Nothing) Then
-                oListViewItem.SubItems.Item(4).Text = EndStaEdit.Text
+                oListViewItem.SubItems.Item(nStationEndIndex).Text = EndStaEdit.Text
             End If
         Catch oEx As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(oEx.Message)
@@ -270,9 +269,9 @@ Public Class frmVerticalporEstaca
     End Sub
 
 
-    Private Sub StartStaEdit_KeyPress1(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
+    Private Sub StartStaEdit_KeyPress(ByVal sender As System.Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles StartStaEdit.KeyPress
         Try
-            If (Not (e.KeyChar = Microsoft.VisualBasic.ChrW(Keys.Back)) And (e.KeyChar < Chr(48) Or e.KeyChar > Chr(57))) And e.KeyChar <> "." And CStr(e.KeyChar) <> "+" And CStr(e.KeyChar) <> "-" Then
+            If (Not (e.KeyChar = Microsoft.VisualBasic.ChrW(Keys.Back)) And (e.KeyChar < Chr(Keys.D0) Or e.KeyChar > Chr(Keys.D9))) And e.KeyChar <> "." And CStr(e.KeyChar) <> "+" And CStr(e.KeyChar) <> "-" Then
                 Beep()
             End If
         Catch oEx As Autodesk.AutoCAD.Runtime.Exception
@@ -331,7 +330,7 @@ Public Class frmVerticalporEstaca
             If ListView.SelectedItems.Count > 0 Then oListViewItem = ListView.SelectedItems(0)
 
             If Not (oListViewItem Is Nothing) Then
-                oListViewItem.SubItems.Item(3).Text = StartStaEdit.Text
+                oListViewItem.SubItems.Item(nStationStartIndex).Text = StartStaEdit.Text
             End If
         Catch oEx As Autodesk.AutoCAD.Runtime.Exception
             MsgBox(oEx.Message)
@@ -360,7 +359,7 @@ Public Class frmVerticalporEstaca
 
     End Sub
 
-    Private Sub ExecuteButton_Click1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
+    Private Sub ExecuteButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ExecuteButton.Click
         Try
 
             Dim sMsg As String = ChecaHardLock()
@@ -379,13 +378,13 @@ Public Class frmVerticalporEstaca
                 Exit Sub
             End If
 
-            Dim selprofileItem As Integer
+            Dim nChecked As Integer
             Dim index As Integer
 
             Dim profileItem As ListViewItem
             For index = 0 To ListView.Items.Count - 1
                 If ListView.Items.Item(index).Checked = True Then
-                    selprofileItem = selprofileItem + 1
+                    nChecked = nChecked + 1
                 End If
             Next index
 
@@ -393,7 +392,7 @@ Public Class frmVerticalporEstaca
             Dim fStep As Single
             ' The header write sets the bar to 10, so the checked profiles share the remaining 90.
             ' With 3 checked profiles each one advances the bar by 30.
-            fStep = 90 / selprofileItem
+            fStep = 90 / nChecked
 
             progressBarLabel.Enabled = False
             progressBarLabel.Enabled = True
@@ -414,8 +413,6 @@ Public Class frmVerticalporEstaca
             ' string, and any other text is an error message that stops the report.
             Dim nLastRow As Long = 4
 
-            Dim fStartingStationStr As String
-            Dim fEndingStationStr As String
             Dim fStartingStation As Double
             Dim fEndStation As Double
             Dim sResult As String
@@ -428,11 +425,9 @@ Public Class frmVerticalporEstaca
 
                     If Not (oProfile Is Nothing) Then
                         'get station
-                        fStartingStationStr = valorEstacaV(profileItem.SubItems.Item(nStationStartIndex).Text, oProfile)
                         ' The String returned by valorEstacaV is converted implicitly to Double.
-                        fStartingStation = fStartingStationStr
-                        fEndingStationStr = valorEstacaV(profileItem.SubItems.Item(nStationEndIndex).Text, oProfile)
-                        fEndStation = fEndingStationStr
+                        fStartingStation = valorEstacaV(profileItem.SubItems.Item(nStationStartIndex).Text, oProfile)
+                        fEndStation = valorEstacaV(profileItem.SubItems.Item(nStationEndIndex).Text, oProfile)
 
                         sResult = ReportWriter.AppendReportVerticalPorEstaca(oProfile, fStartingStation, fEndStation, g_reportFileName, nLastRow)
 
@@ -475,8 +470,8 @@ Public Class frmVerticalporEstaca
         On Error Resume Next
         StartStaEdit.Enabled = ListView.SelectedItems.Count > 0
         EndStaEdit.Enabled = ListView.SelectedItems.Count > 0
-        StartStaEdit.Text = ListView.SelectedItems(0).SubItems(3).Text
-        EndStaEdit.Text = ListView.SelectedItems(0).SubItems(4).Text
+        StartStaEdit.Text = ListView.SelectedItems(0).SubItems(nStationStartIndex).Text
+        EndStaEdit.Text = ListView.SelectedItems(0).SubItems(nStationEndIndex).Text
         g_StartStation = valorEstacaV(StartStaEdit.Text, g_profileArr(ListView.SelectedItems(0).Index))
         g_EndStation = valorEstacaV(EndStaEdit.Text, g_profileArr(ListView.SelectedItems(0).Index))
         ' g_oProfile is set last. The LostFocus handlers treat a Nothing profile as "no selection"
@@ -485,11 +480,11 @@ Public Class frmVerticalporEstaca
     End Sub
 
 
-    Private Sub FileSelectionButton_Click_(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
+    Private Sub FileSelectionButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles FileSelectionButton.Click
         Try
-            Dim oForm As New SaveFileDialog
+            Dim saveDialog As New SaveFileDialog
 
-            With oForm
+            With saveDialog
                 .DefaultExt = "xls"
                 .Title = "Select a XLS File"
                 .Filter = "XLS Files|*.XLS"
@@ -497,10 +492,10 @@ Public Class frmVerticalporEstaca
                 .ValidateNames = True
                 .FileName = g_reportFileName
 
-                If CInt(.ShowDialog) Then
+                If .ShowDialog <> DialogResult.None Then
                     ' The chosen path replaces the default, and later report writes use
                     ' g_reportFileName, not the text box.
-                    g_reportFileName = oForm.FileName
+                    g_reportFileName = saveDialog.FileName
                     ReportFileNameEdit.Text = g_reportFileName
                 Else
                     Exit Sub
