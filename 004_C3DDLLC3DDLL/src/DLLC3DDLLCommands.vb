@@ -124,10 +124,7 @@ Public Class DLLC3DDLLCommands
                 Exit Sub
             End If
 
-            Dim oExecAssy As System.Reflection.Assembly
-            Dim Arq As String
-            oExecAssy = System.Reflection.Assembly.GetExecutingAssembly
-            Arq = oExecAssy.Location
+            Dim Arq As String = System.Reflection.Assembly.GetExecutingAssembly.Location
             Dim ErrInfo As String = ""
             Dim Path As String = RegValue(Microsoft.Win32.RegistryHive.LocalMachine, _
                                  "SOFTWARE\Autodesk\AutoCAD\R17.2\ACAD-7000:409", _
@@ -256,10 +253,7 @@ Public Class DLLC3DDLLCommands
     ''' </summary>
     Private Shared Function RemoveMenu() As String
         Try
-            Dim oExecAssy As System.Reflection.Assembly
-            Dim Arq As String
-            oExecAssy = System.Reflection.Assembly.GetExecutingAssembly
-            Arq = oExecAssy.Location
+            Dim Arq As String = System.Reflection.Assembly.GetExecutingAssembly.Location
             Dim ErrInfo As String = ""
             Dim Path As String = RegValue(Microsoft.Win32.RegistryHive.LocalMachine, _
                                  "SOFTWARE\Autodesk\AutoCAD\R17.2\ACAD-7000:409", _

@@ -55,8 +55,7 @@ Module General
     Public Function getAeccDb() As Autodesk.AECC.Interop.Land.AeccDatabase
         Dim oAeccDoc As Autodesk.AECC.Interop.UiLand.AeccDocument
         Dim oAcadApp As Autodesk.AutoCAD.Interop.AcadApplication = Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication
-        ' This version suffix matches MODVER, but changing one does not update the other.
-        Dim oAeccApp As Autodesk.AECC.Interop.UiLand.AeccApplication = oAcadApp.GetInterfaceObject("AeccXUiLand.AeccApplication.10.5")
+        Dim oAeccApp As Autodesk.AECC.Interop.UiLand.AeccApplication = oAcadApp.GetInterfaceObject("AeccXUiLand.AeccApplication." & MODVER)
         oAeccDoc = oAeccApp.ActiveDocument
         Return oAeccDoc.Application.ActiveDocument.Database
     End Function
@@ -67,9 +66,7 @@ Module General
         Dim HelpFileName As String
 
         'doc not connected
-        Dim aApp As Autodesk.AutoCAD.Interop.AcadApplication = Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication()
-
-        HelpFileName = aApp.Path & "\Help\" & "Civil3D2009.chm"
+        HelpFileName = Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication().Path & "\Help\" & "Civil3D2009.chm"
 
         ' Open the help file in topic Main Navigation Topic:
         Process.Start(HelpFileName)
@@ -188,7 +185,7 @@ Module General
     End Sub
 
     Public Sub OpenFileByDefaultBrowser(ByVal fileName As String)
-        ' Opens a HTML file (report) in an Excel Worksheet
+        ' Opens the report workbook (.xls) in a new Excel instance
         Dim xlApp As Microsoft.Office.Interop.Excel.Application
         Dim xlBook As Microsoft.Office.Interop.Excel.Workbook
         ' This starts a new Excel instance rather than using the default browser.

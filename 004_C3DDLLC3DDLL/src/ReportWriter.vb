@@ -178,10 +178,8 @@ Public Module ReportWriter
             End With
 
             'Insere logotipo
-            Dim oAssem As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
-            Dim oPath As String = oAssem.Location
             ' Folder of the assembly, without the trailing backslash.
-            oPath = IO.Path.GetDirectoryName(oPath)
+            Dim oPath As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
             Dim logo As String = oPath & "/logotipo.jpg"
 
             If IO.File.Exists(logo) Then
@@ -457,7 +455,7 @@ Public Module ReportWriter
             lastrow = lastrow + 2
 
             'Measure span traço de queda - INICIO
-            Dim qualLado As Integer = 0
+            Dim qualRows As Integer = 0
             Dim costureLinha As Integer = -1 'Inicializa esta variável - Flag
             'Measure span traço de queda - FIM
 
@@ -479,17 +477,17 @@ Public Module ReportWriter
                     ' Missing entries were set to "" and 0 above. A span of 0 or 1 is a single
                     ' cell; a span of n merges n rows starting here. Example: span 3 at i = 2 with
                     ' data from row 20 merges rows 22 to 24.
-                    qualLado = DataExtractorAlinhamentoVertical.matrizDadosFinaisRowSpan(i, j)
+                    qualRows = DataExtractorAlinhamentoVertical.matrizDadosFinaisRowSpan(i, j)
 
-                    If qualLado > 0 Then
-                        qualLado = qualLado - 1
+                    If qualRows > 0 Then
+                        qualRows = qualRows - 1
                     End If
                     'ROW SPAN - FIM
 
-                    Dim xrange = oXLWs.Range(oXLWs.Cells(lastrow + i, j + 1), oXLWs.Cells(lastrow + i + qualLado, j + 1))
+                    Dim xrange = oXLWs.Range(oXLWs.Cells(lastrow + i, j + 1), oXLWs.Cells(lastrow + i + qualRows, j + 1))
 
                     'ROW SPAN - INICIO
-                    If qualLado > 0 Then
+                    If qualRows > 0 Then
                         xrange.Merge()
                     End If
 
@@ -1025,7 +1023,7 @@ Public Module ReportWriter
 
         Try
 
-            ' Reset on each call, because WriteOneTableRow2 only ever raises these values, and the
+            ' Reset on each call, because WriteStationBlock only ever raises these values, and the
             ' buffer too, since a previous call's cells and tags would show in this report.
             matrizExcelLastCol1 = 0
             matrizExcelLastCol2 = 0
@@ -1058,13 +1056,12 @@ Public Module ReportWriter
             Dim targetStation As Double
             Dim controle As Integer
 
-            Dim Array_offsets As Object
-            Array_offsets = DataExtractorNotaDeServico.g_oSlopeStakeData.Keys()
+            Dim estacas As Object = DataExtractorNotaDeServico.g_oSlopeStakeData.Keys()
 
             For controle = 0 To DataExtractorNotaDeServico.g_oSlopeStakeData.Count - 1
                 ' Keys are station values read with CDbl; each one produces one table, in key
                 ' order.
-                targetStation = CDbl(Array_offsets(controle))
+                targetStation = CDbl(estacas(controle))
                 AppendSingleTable(oCorridor, targetStation, oXLWs)
             Next
 
@@ -1092,11 +1089,11 @@ Public Module ReportWriter
 
     ''' <summary>
     ''' Writes one station of g_oSlopeStakeData as matrizNSExcel rows 0 to 2 (point code, distance
-    ''' and elevation, each with its unit "m", left to right) and hands them to WriteOneTableRow2
+    ''' and elevation, each with its unit "m", left to right) and hands them to WriteStationBlock
     ''' with the station label. When no point lies on the axis, one is added at "0m" with the
     ''' section's elevation there, taken between its two neighbours. Each row array holds a label
     ''' first and two empty cells last, since WriteOneTableRow copies from index 1 to UBound - 1
-    ''' and WriteOneTableRow2 scans columns 0 to UBound - 2.
+    ''' and WriteStationBlock scans columns 0 to UBound - 2.
     ''' </summary>
     Private Sub AppendSingleTable(ByVal oCorridor As AeccCorridor, ByVal targetStation As Double, ByVal oXLWs As Worksheet)
 
@@ -1131,7 +1128,7 @@ Public Module ReportWriter
         WriteOneTableRow(arrPontos, 0)
         WriteOneTableRow(arrDist, 1)
         WriteOneTableRow(arrCota, 2)
-        WriteOneTableRow2(arrDist, 0, oCorridor.Baselines.Item(0).Alignment.GetStationStringWithEquations(targetStation))
+        WriteStationBlock(arrDist, 0, oCorridor.Baselines.Item(0).Alignment.GetStationStringWithEquations(targetStation))
     End Sub
 
     ''' <summary>
@@ -1164,12 +1161,12 @@ Public Module ReportWriter
     ''' distance. It then numbers the points outward from the axis and appends the block to
     ''' matrizExcel at local_Lastrow.
     ''' </summary>
-    Private Sub WriteOneTableRow2(ByVal arrData As Object, ByVal controle2 As Integer, ByVal estaca As String)
+    Private Sub WriteStationBlock(ByVal arrData As Object, ByVal controle2 As Integer, ByVal estaca As String)
 
         Dim controle4 As Integer = 1
 
-        Dim flag1_1 As Long
-        Dim flag1_2 As Long
+        Dim linha As Long
+        Dim indice As Long
         Dim contador1 As Integer
         Dim contador2 As Integer
         Dim contador3 As Integer
@@ -1183,9 +1180,9 @@ Public Module ReportWriter
 
         ' TESTE DE QUEDA
         ' Copia para a matriz2 somente as colunas preenchidas
-        For flag1_1 = 0 To 2
+        For linha = 0 To 2
 
-            flag1_2 = 0
+            indice = 0
             controle4 = 1
             ' contaColuna is reset on each row pass. All three passes use the same emptiness test,
             ' so it ends as the number of kept columns.
@@ -1193,12 +1190,12 @@ Public Module ReportWriter
             ' Keeps only columns where at least one of the three rows has text, so point, distance
             ' and elevation stay aligned in matriz2. An unset entry compares equal to "" in Visual
             ' Basic and counts as empty. The scan covers columns 0 to UBound(arrData) - 2.
-            Do While flag1_2 < UBound(arrData) - 1
-                If DataExtractorNotaDeServico.matrizNSExcel(0, flag1_2) = "" And DataExtractorNotaDeServico.matrizNSExcel(1, flag1_2) = "" And DataExtractorNotaDeServico.matrizNSExcel(2, flag1_2) = "" Then
-                    flag1_2 = flag1_2 + 1
+            Do While indice < UBound(arrData) - 1
+                If DataExtractorNotaDeServico.matrizNSExcel(0, indice) = "" And DataExtractorNotaDeServico.matrizNSExcel(1, indice) = "" And DataExtractorNotaDeServico.matrizNSExcel(2, indice) = "" Then
+                    indice = indice + 1
                 Else
-                    DataExtractorNotaDeServico.matriz2(flag1_1, controle4) = DataExtractorNotaDeServico.matrizNSExcel(flag1_1, flag1_2)
-                    flag1_2 = flag1_2 + 1
+                    DataExtractorNotaDeServico.matriz2(linha, controle4) = DataExtractorNotaDeServico.matrizNSExcel(linha, indice)
+                    indice = indice + 1
                     controle4 = controle4 + 1
                     DataExtractorNotaDeServico.contaColuna = DataExtractorNotaDeServico.contaColuna + 1
                 End If
@@ -1208,11 +1205,11 @@ Public Module ReportWriter
         ' Bubble sort of the kept columns by ascending distance, swapping all three rows together.
         ' Each pass pushes the largest remaining distance to the end, so the compared range
         ' shrinks by one per pass. With zero or one column no pass runs.
-        flag1_2 = DataExtractorNotaDeServico.contaColuna
+        indice = DataExtractorNotaDeServico.contaColuna
 
         'Loop com condicao - inicio
-        Do Until flag1_2 <= 1
-            For contador1 = 1 To flag1_2 - 1
+        Do Until indice <= 1
+            For contador1 = 1 To indice - 1
 
                 Dim valor1 As String = DataExtractorNotaDeServico.matriz2(1, contador1)
                 Dim contador1length As Integer = Len(valor1)
@@ -1239,7 +1236,7 @@ Public Module ReportWriter
                     DataExtractorNotaDeServico.matriz2(2, contador1 + 1) = cux
                 End If
             Next
-            flag1_2 = flag1_2 - 1
+            indice = indice - 1
         Loop
 
         'Loop com condicao - fim
@@ -1278,12 +1275,12 @@ Public Module ReportWriter
             Dim contador1length As Integer = Len(valor1)
             Dim contador1string As String = Mid(valor1, 1, contador1length - 1)
 
-            Dim contador1val As Double = Val(contador1string)
+            Dim distancia As Double = Val(contador1string)
 
             ' Columns are sorted by distance, so the last negative column seen is the one nearest
             ' zero. A "0m" column later resets contador7 to -1, so contador7 > 0 only when no axis
             ' column exists.
-            If contador1val < 0.0 Then
+            If distancia < 0.0 Then
                 contador7 = contador4
             End If
 
@@ -1317,16 +1314,16 @@ Public Module ReportWriter
             ' and 3 become 2 and 1, and columns 5 and 6 become 1 and 2.
             If contador1 > 0 And contador2 > 0 Then
 
-                flag1_2 = contador3 - contador1 - 1
+                indice = contador3 - contador1 - 1
                 For contador4 = contador1 + 1 To contador3 - 1
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 - 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice - 1
                 Next
 
-                flag1_2 = 1
+                indice = 1
                 For contador4 = contador3 + 1 To contador2 - 1
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 + 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice + 1
                 Next
             End If
 
@@ -1334,22 +1331,22 @@ Public Module ReportWriter
             ' column 3 of 5: 2, 1, EIXO, 1, 2.
             If contador1 < 0 And contador2 < 0 Then
 
-                flag1_2 = contador3 - 1
+                indice = contador3 - 1
                 For contador4 = 1 To DataExtractorNotaDeServico.contaColuna
                     If contador4 <> contador3 Then
-                        DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
+                        DataExtractorNotaDeServico.matriz2(0, contador4) = indice
                     End If
                     If contador4 = contador3 Then
                         DataExtractorNotaDeServico.matriz2(0, contador4) = "EIXO"
                     End If
                     If contador4 < contador3 Then
-                        flag1_2 = flag1_2 - 1
+                        indice = indice - 1
                     End If
                     If contador4 = contador3 Then
-                        flag1_2 = flag1_2 + 1
+                        indice = indice + 1
                     End If
                     If contador4 > contador3 Then
-                        flag1_2 = flag1_2 + 1
+                        indice = indice + 1
                     End If
                 Next
             End If
@@ -1358,16 +1355,16 @@ Public Module ReportWriter
             ' between the axis and the OFFSET count up from 1.
             If contador1 > 0 And contador1 > contador3 And contador2 < 0 Then
 
-                flag1_2 = contador3 - 1
+                indice = contador3 - 1
                 For contador4 = 1 To contador3 - 1
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 - 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice - 1
                 Next
-                flag1_2 = 1
+                indice = 1
 
                 For contador4 = contador3 + 1 To contador1 - 1
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 + 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice + 1
                 Next
             End If
 
@@ -1376,23 +1373,23 @@ Public Module ReportWriter
             ' renumbered.
             If contador1 > 0 And contador1 < contador3 And contador2 < 0 Then
 
-                flag1_2 = contador3 - 1
+                indice = contador3 - 1
                 For contador4 = contador1 + 1 To contador3 - 1
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 - 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice - 1
                 Next
-                flag1_2 = 1
+                indice = 1
 
                 For contador4 = contador3 + 1 To DataExtractorNotaDeServico.contaColuna - 1
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 + 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice + 1
                 Next
             End If
         End If
         'Preenche a matriz com a numeração dos pontos a partir do eixo em ordem crescente - fim
 
         '####################################################################################
-        '#2 - #2# - tratamento - INICIO - estaca zero do eixo não encontrada
+        'tratamento - INICIO - estaca zero do eixo não encontrada
         '####################################################################################
         If contador7 > 0 And contador3 < 0 Then
 
@@ -1402,33 +1399,33 @@ Public Module ReportWriter
                 ' (contador7) takes the place of the point next to the axis. Example with OFFSETs
                 ' at 1 and 6 and the last negative at 3: columns 2 and 3 get 2 and 1. Column 4
                 ' first gets 0, then the next loop overwrites it with 1, and column 5 gets 2.
-                flag1_2 = contador7 - contador1
+                indice = contador7 - contador1
                 For contador4 = contador1 + 1 To contador7 + 1
 
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 - 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice - 1
 
                 Next
 
-                flag1_2 = 1
+                indice = 1
                 For contador4 = contador7 + 1 To contador2 - 1
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 + 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice + 1
                 Next
             End If
 
             If contador1 < 0 And contador2 < 0 Then
 
-                flag1_2 = contador7
+                indice = contador7
                 For contador4 = 1 To contador7
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 - 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice - 1
                 Next
 
-                flag1_2 = 1
+                indice = 1
                 For contador4 = contador7 + 1 To DataExtractorNotaDeServico.contaColuna
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 + 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice + 1
                 Next
 
             End If
@@ -1438,14 +1435,14 @@ Public Module ReportWriter
             ' 2.
             If contador1 > 0 And contador1 > contador7 And contador2 < 0 Then
 
-                flag1_2 = contador7
+                indice = contador7
                 For contador4 = 1 To contador1 - 1
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
                     If contador4 < contador7 Then
-                        flag1_2 = flag1_2 - 1
+                        indice = indice - 1
                     End If
                     If contador4 > contador7 Then
-                        flag1_2 = flag1_2 + 1
+                        indice = indice + 1
                     End If
                 Next
 
@@ -1453,22 +1450,22 @@ Public Module ReportWriter
 
             If contador1 > 0 And contador1 < contador7 And contador2 < 0 Then
 
-                flag1_2 = contador7 - 1
+                indice = contador7 - 1
                 For contador4 = contador1 + 1 To contador7
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 - 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice - 1
                 Next
 
-                flag1_2 = 1
+                indice = 1
                 For contador4 = contador7 + 1 To DataExtractorNotaDeServico.contaColuna
-                    DataExtractorNotaDeServico.matriz2(0, contador4) = flag1_2
-                    flag1_2 = flag1_2 + 1
+                    DataExtractorNotaDeServico.matriz2(0, contador4) = indice
+                    indice = indice + 1
                 Next
             End If
 
         End If
         '####################################################################################
-        '#2 - #2# - tratamento - FIM 
+        'tratamento - FIM 
         '####################################################################################
 
         DataExtractorNotaDeServico.matrizNSExcel(0, 0) = "Pto."
