@@ -37,11 +37,6 @@ Namespace Autodesk.AECC.Interop.Land
         aeccGeometryPointTypeSPI = 278
     End Enum
 
-    Public Enum AeccAlignmentGeomPtType
-        aeccAlignmentGeomPtBegin = 257
-        aeccAlignmentGeomPtEnd = 258
-    End Enum
-
     Public Enum AeccAlignmentEntityType
         aeccAlignmentTangent = 257
         aeccAlignmentArc = 258

@@ -143,19 +143,19 @@ Namespace C3DDLL
             Dim dStation As Double = 0
             Dim ndStationStart As Double
             Dim ndStationEnd As Double
-            Dim indexFinal As Double
+            Dim dBearing As Double
 
             ndStationStart = oAlignment.StartingStation
             ' If PointLocationEx does not succeed, the start fields keep whatever an earlier call
             ' stored; the same holds for the end fields below.
-            If oAlignment.PointLocationEx(ndStationStart, 0, 0, dEasting, dNorthing, indexFinal) = AeccAlignmentReturnValue.aeccSuccess Then
+            If oAlignment.PointLocationEx(ndStationStart, 0, 0, dEasting, dNorthing, dBearing) = AeccAlignmentReturnValue.aeccSuccess Then
                 inicioAlinhamentoEstaca = oAlignment.StartingStation
                 inicioAlinhamentoNorte = dNorthing
                 inicioAlinhamentoEste = dEasting
             End If
 
             ndStationEnd = oAlignment.EndingStation
-            If oAlignment.PointLocationEx(ndStationEnd, 0, 0, dEasting, dNorthing, indexFinal) = AeccAlignmentReturnValue.aeccSuccess Then
+            If oAlignment.PointLocationEx(ndStationEnd, 0, 0, dEasting, dNorthing, dBearing) = AeccAlignmentReturnValue.aeccSuccess Then
                 fimAlinhamentoEstaca = oAlignment.EndingStation
                 fimAlinhamentoNorte = dNorthing
                 fimAlinhamentoEste = dEasting
@@ -195,17 +195,17 @@ Namespace C3DDLL
             Dim dStation As Double = 0
             Dim ndStationStart As Double
             Dim ndStationEnd As Double
-            Dim indexFinal As Double
+            Dim dBearing As Double
 
             ndStationStart = oAlignment.StartingStation
-            If oAlignment.PointLocationEx(ndStationStart, 0, 0, dEasting, dNorthing, indexFinal) = AeccAlignmentReturnValue.aeccSuccess Then
+            If oAlignment.PointLocationEx(ndStationStart, 0, 0, dEasting, dNorthing, dBearing) = AeccAlignmentReturnValue.aeccSuccess Then
                 inicioAlinhamentoEstaca = oAlignment.StartingStation
                 inicioAlinhamentoNorte = dNorthing
                 inicioAlinhamentoEste = dEasting
             End If
 
             ndStationEnd = oAlignment.EndingStation
-            If oAlignment.PointLocationEx(ndStationEnd, 0, 0, dEasting, dNorthing, indexFinal) = AeccAlignmentReturnValue.aeccSuccess Then
+            If oAlignment.PointLocationEx(ndStationEnd, 0, 0, dEasting, dNorthing, dBearing) = AeccAlignmentReturnValue.aeccSuccess Then
                 fimAlinhamentoEstaca = oAlignment.EndingStation
                 fimAlinhamentoNorte = dNorthing
                 fimAlinhamentoEste = dEasting
@@ -266,9 +266,9 @@ Namespace C3DDLL
                     ' Only stations within the alignment's own starting and ending station are
                     ' kept. stationStart and stationEnd play no part in this filter.
                     If (.Station >= oAlignment.StartingStation And .Station <= oAlignment.EndingStation) Then
-                        ' Point types are matched by their numeric values. Later code and the
-                        ' report read the label written in column 29, not the number.
-                        If .GeometryPointType = CType(262, AeccAlignmentGeomPtType) Then
+                        ' Later code and the report read the label written in column 29, not the
+                        ' point type.
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePCC Then
 
                             ' Each row of matrizPontosNotaveis is one stretch between key points.
                             ' Columns 0-2 hold the start station, northing and easting, 3-5 the
@@ -307,7 +307,7 @@ Namespace C3DDLL
                                 matrizPontosNotaveis(linhaPontosNotaveis, 2) = .Easting
                             End If
                         End If
-                        If .GeometryPointType = CType(263, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePCR Then
 
                             If Not matrizPontosNotaveis(linhaPontosNotaveis, 0) Is Nothing And matrizPontosNotaveis(linhaPontosNotaveis, 3) Is Nothing Then
 
@@ -342,7 +342,7 @@ Namespace C3DDLL
                         ' Points of this type always close the current row and advance the
                         ' counter. When the first row has no start yet, the alignment start fills
                         ' it and the label becomes "PC" instead of "PT".
-                        If .GeometryPointType = CType(261, AeccAlignmentGeomPtType) Then 'Ponto Tangente
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePT Then 'Ponto Tangente
                             matrizPontosNotaveis(linhaPontosNotaveis, 3) = .Station
                             matrizPontosNotaveis(linhaPontosNotaveis, 4) = .Northing
                             matrizPontosNotaveis(linhaPontosNotaveis, 5) = .Easting
@@ -360,7 +360,7 @@ Namespace C3DDLL
                         ' Starting points only fill columns 0-2. The row counter moves only when a
                         ' row is closed, so the matching closing point later lands on the same
                         ' row.
-                        If .GeometryPointType = CType(260, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePC Then
                             matrizPontosNotaveis(linhaPontosNotaveis, 0) = .Station
                             matrizPontosNotaveis(linhaPontosNotaveis, 1) = .Northing
                             matrizPontosNotaveis(linhaPontosNotaveis, 2) = .Easting
@@ -368,7 +368,7 @@ Namespace C3DDLL
 
                         End If
 
-                        If .GeometryPointType = CType(264, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeTE Then
                             matrizPontosNotaveis(linhaPontosNotaveis, 0) = .Station
                             matrizPontosNotaveis(linhaPontosNotaveis, 1) = .Easting
                             matrizPontosNotaveis(linhaPontosNotaveis, 2) = .Northing
@@ -377,7 +377,7 @@ Namespace C3DDLL
 
                         ' Closes the row opened by the "TE" point and advances, as the "PT" branch
                         ' does.
-                        If .GeometryPointType = CType(265, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeET Then
                             matrizPontosNotaveis(linhaPontosNotaveis, 3) = .Station
                             matrizPontosNotaveis(linhaPontosNotaveis, 4) = .Northing
                             matrizPontosNotaveis(linhaPontosNotaveis, 5) = .Easting
@@ -388,14 +388,14 @@ Namespace C3DDLL
                         ' EC and CE points fill their own columns on the open row without
                         ' advancing it. Column 29 is overwritten, so the row ends with the label
                         ' of whichever point came last.
-                        If .GeometryPointType = CType(272, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeCE Then
                             matrizPontosNotaveis(linhaPontosNotaveis, 9) = .Station
                             matrizPontosNotaveis(linhaPontosNotaveis, 10) = .Northing
                             matrizPontosNotaveis(linhaPontosNotaveis, 11) = .Easting
                             matrizPontosNotaveis(linhaPontosNotaveis, 29) = "CE"
                         End If
 
-                        If .GeometryPointType = CType(273, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeEC Then
                             matrizPontosNotaveis(linhaPontosNotaveis, 6) = .Station
                             matrizPontosNotaveis(linhaPontosNotaveis, 7) = .Northing
                             matrizPontosNotaveis(linhaPontosNotaveis, 8) = .Easting
@@ -405,13 +405,13 @@ Namespace C3DDLL
                         ' ptsC3D2 is overwritten by every point of this type and ends with the
                         ' last one. ptsC3D keeps only the first match because of the Nothing
                         ' check. They supply the FIM and INÍCIO coordinates of the report.
-                        If .GeometryPointType = CType(258, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeEnd Then
                             ptsC3D2(0, 0) = .Station
                             ptsC3D2(0, 1) = .Northing
                             ptsC3D2(0, 2) = .Easting
                         End If
 
-                        If .GeometryPointType = CType(257, AeccAlignmentGeomPtType) And ptsC3D(0, 0) Is Nothing Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeBegin And ptsC3D(0, 0) Is Nothing Then
                             ptsC3D(0, 0) = .Station
                             ptsC3D(0, 1) = .Northing
                             ptsC3D(0, 2) = .Easting
@@ -420,7 +420,7 @@ Namespace C3DDLL
                         ' matrizPIsOK keeps only the two PI kinds, with their label in column 3,
                         ' which the PI assignment further down tests. matrizPIs collects four
                         ' point types without a label.
-                        If .GeometryPointType = CType(276, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePI Then
 
                             matrizPIsOK(linhaPIsOK, 0) = .Station
                             matrizPIsOK(linhaPIsOK, 1) = .Northing
@@ -429,14 +429,14 @@ Namespace C3DDLL
                             matrizPIsOK(linhaPIsOK, 3) = "PI"
                             linhaPIsOK = linhaPIsOK + 1
                         End If
-                        If .GeometryPointType = CType(277, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeIP Then
                             matrizPIsOK(linhaPIsOK, 0) = .Station
                             matrizPIsOK(linhaPIsOK, 1) = .Northing
                             matrizPIsOK(linhaPIsOK, 2) = .Easting
                             matrizPIsOK(linhaPIsOK, 3) = "CPI"
                             linhaPIsOK = linhaPIsOK + 1
                         End If
-                        If .GeometryPointType = CType(258, AeccAlignmentGeomPtType) Or .GeometryPointType = CType(277, AeccAlignmentGeomPtType) Or .GeometryPointType = CType(276, AeccAlignmentGeomPtType) Or .GeometryPointType = CType(278, AeccAlignmentGeomPtType) Then
+                        If .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeEnd Or .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeIP Or .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePI Or .GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeSPI Then
                             matrizPIs(linhaPIs, 0) = .Station
                             matrizPIs(linhaPIs, 1) = .Northing
                             matrizPIs(linhaPIs, 2) = .Easting
@@ -1370,7 +1370,7 @@ INICIO:
             ReDim matrizFinalPERowSpan(stations.Count * 15, 15)
             linhaFinalPE = 0
 
-            Dim Rad = 3.141592653589793
+            Dim Rad = Math.PI
             Dim Cont As Integer
             Cont = 1
 

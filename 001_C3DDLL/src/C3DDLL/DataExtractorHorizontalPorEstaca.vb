@@ -58,17 +58,17 @@ Public Module DataExtractorHorizontalPorEstaca
     ''' document.
     ''' </summary>
     Public Function FormatCoordSettings(dDis As Double) As String
-        Dim oAeccDirSettings As AeccSettingsCoordinate
-        oAeccDirSettings = DLLC3DDLLCommands.g_oAeccDb.Settings.AlignmentSettings.AmbientSettings.CoordinateSettings
-        FormatCoordSettings = Formata.FormatDistance(dDis, oAeccDirSettings.Unit.Value, oAeccDirSettings.Precision.Value, _
-            oAeccDirSettings.Rounding.Value, oAeccDirSettings.Sign.Value, True)
+        Dim oAeccCoordSettings As AeccSettingsCoordinate
+        oAeccCoordSettings = DLLC3DDLLCommands.g_oAeccDb.Settings.AlignmentSettings.AmbientSettings.CoordinateSettings
+        FormatCoordSettings = Formata.FormatDistance(dDis, oAeccCoordSettings.Unit.Value, oAeccCoordSettings.Precision.Value, _
+            oAeccCoordSettings.Rounding.Value, oAeccCoordSettings.Sign.Value, True)
     End Function
 
     Public Function FormatDistSettings(dDis As Double) As String
-        Dim oAeccDirSettings As AeccSettingsDistance
-        oAeccDirSettings = DLLC3DDLLCommands.g_oAeccDb.Settings.AlignmentSettings.AmbientSettings.DistanceSettings
-        FormatDistSettings = Formata.FormatDistance(dDis, oAeccDirSettings.Unit.Value, oAeccDirSettings.Precision.Value, _
-            oAeccDirSettings.Rounding.Value, oAeccDirSettings.Sign.Value, True)
+        Dim oAeccDistSettings As AeccSettingsDistance
+        oAeccDistSettings = DLLC3DDLLCommands.g_oAeccDb.Settings.AlignmentSettings.AmbientSettings.DistanceSettings
+        FormatDistSettings = Formata.FormatDistance(dDis, oAeccDistSettings.Unit.Value, oAeccDistSettings.Precision.Value, _
+            oAeccDistSettings.Rounding.Value, oAeccDistSettings.Sign.Value, True)
     End Function
 
     Public Function FormatDirSettings(dDirection As Double) As String
@@ -84,7 +84,7 @@ Public Module DataExtractorHorizontalPorEstaca
     End Function
 
     Public Sub ExtractDataPI(oAlignment As AeccAlignment, stationStart As Double, stationEnd As Double)
-        Dim dX, dY, dZ As Double
+        Dim dX, dY, dBearing As Double
         Dim station As Double
         Dim oAlignStation As AeccAlignmentStation
         Dim oAlignStations As AeccAlignmentStations
@@ -105,19 +105,19 @@ Public Module DataExtractorHorizontalPorEstaca
         station = 0.0
         dX = 0.0
         dY = 0.0
-        dZ = 0.0
+        dBearing = 0.0
 
         ' The start and end rows are those of the chosen range. The fields are set only when the
         ' location succeeds. Otherwise they keep the values from the previous run.
         station = stationStart
-        If oAlignment.PointLocationEx(station, 0, 0, dX, dY, dZ) = AeccAlignmentReturnValue.aeccAlignPointLoc_Ok Then
+        If oAlignment.PointLocationEx(station, 0, 0, dX, dY, dBearing) = AeccAlignmentReturnValue.aeccAlignPointLoc_Ok Then
             inicioAlinhamentoEstaca = station
             inicioAlinhamentoNorte = dY
             inicioAlinhamentoEste = dX
         End If
 
         station = stationEnd
-        If oAlignment.PointLocationEx(station, 0, 0, dX, dY, dZ) = AeccAlignmentReturnValue.aeccAlignPointLoc_Ok Then
+        If oAlignment.PointLocationEx(station, 0, 0, dX, dY, dBearing) = AeccAlignmentReturnValue.aeccAlignPointLoc_Ok Then
             fimAlinhamentoEstaca = station
             fimAlinhamentoNorte = dY
             fimAlinhamentoEste = dX
@@ -140,7 +140,7 @@ Public Module DataExtractorHorizontalPorEstaca
             ' Stations outside stationStart..stationEnd, or whose location cannot be found, are
             ' skipped. Key points are added later with the same range check.
             If station >= stationStart And station <= stationEnd Then
-                If oAlignment.PointLocationEx(station, 0, 0, dX, dY, dZ) = AeccAlignmentReturnValue.aeccAlignPointLoc_Ok Then
+                If oAlignment.PointLocationEx(station, 0, 0, dX, dY, dBearing) = AeccAlignmentReturnValue.aeccAlignPointLoc_Ok Then
                     matrizTodosPontos(linhaTodosPontos, 0) = station
                     matrizTodosPontos(linhaTodosPontos, 1) = dY
                     matrizTodosPontos(linhaTodosPontos, 2) = dX
@@ -178,7 +178,7 @@ Public Module DataExtractorHorizontalPorEstaca
     End Function
 
     Public Sub ExtractDataPontosNotaveis(oAlignment As AeccAlignment, stationStart As Double, stationEnd As Double)
-        Dim dX, dY, dZ As Double
+        Dim dX, dY, dBearing As Double
         Dim station As Double
         Dim oAlignStation As AeccAlignmentStation
         Dim oAlignStations As AeccAlignmentStations
@@ -199,7 +199,7 @@ Public Module DataExtractorHorizontalPorEstaca
         station = 0.0
         dX = 0.0
         dY = 0.0
-        dZ = 0.0
+        dBearing = 0.0
 
 
         Dim currentPointType, ultimoPC As Integer
@@ -378,7 +378,7 @@ Public Module DataExtractorHorizontalPorEstaca
         ReDim matrizDadosFinais(linhaTodosPontos + 300, 5)
         linhaDadosFinais = 0
 
-        Dim startPC As Boolean
+        Dim exibePI As Boolean
         Dim ultimoPC As Integer
         Dim ultimoPCPT As String
 
@@ -403,11 +403,11 @@ Public Module DataExtractorHorizontalPorEstaca
             ultimoPCPTEncontrado = "CE"
         End If
 
-        startPC = True
+        exibePI = True
         ' Starting inside a curve or spiral hides PI rows until the first PT or ET. A start inside
         ' a CE/EC pair does not hide them.
         If ultimoPCPTEncontrado = "PC" Or ultimoPCPTEncontrado = "TE" Or inicioAlinhamentoInsere = "PC" Or inicioAlinhamentoInsere = "TE" Then
-            startPC = False
+            exibePI = False
         End If
 
         ' The start row is added only when the start lies before the first sorted point, so a
@@ -430,26 +430,25 @@ Public Module DataExtractorHorizontalPorEstaca
             linhaTodosPontos = linhaTodosPontos - 1
         End If
 
-        Dim linhaDadosFinais2, linhaTodosPontos2 As Integer
+        Dim linhaDadosFinais2 As Integer
 
         linhaDadosFinais2 = linhaDadosFinais
-        linhaTodosPontos2 = linhaTodosPontos
 
         ' Each pass consumes one source row through linhaAuxiliar, whatever branch runs. Output
         ' rows advance through linhaDadosFinais2 only when something is written, and i only counts
         ' passes.
-        For i = linhaDadosFinais To linhaTodosPontos2 Step 1
+        For i = linhaDadosFinais To linhaTodosPontos Step 1
             ' A PC or TE row turns PI output off, and the next PT or ET turns it back on. PIs that
             ' fall between a curve or spiral start and its end are therefore dropped from the
             ' table.
             If matrizTodosPontos(linhaAuxiliar, 3) = "PC" Or matrizTodosPontos(linhaAuxiliar, 3) = "TE" Then
-                startPC = False
+                exibePI = False
             Else
                 If matrizTodosPontos(linhaAuxiliar, 3) = "PT" Or matrizTodosPontos(linhaAuxiliar, 3) = "ET" Then
-                    startPC = True
+                    exibePI = True
                 End If
             End If
-            If matrizTodosPontos(linhaAuxiliar, 3) = "PI" And startPC = True Then
+            If matrizTodosPontos(linhaAuxiliar, 3) = "PI" And exibePI = True Then
                 ' The label is the formatted station with rplDe replaced by rplPara, a space, and
                 ' the point type. Regular stations have an empty type, so their labels end in a
                 ' space.
@@ -467,7 +466,7 @@ Public Module DataExtractorHorizontalPorEstaca
                     linhaDadosFinais = linhaDadosFinais + 1
                     linhaAuxiliar = linhaAuxiliar + 1
                     linhaDadosFinais2 = linhaDadosFinais2 + 1
-                ElseIf matrizTodosPontos(linhaAuxiliar, 3) = "PI" And startPC = False Then
+                ElseIf matrizTodosPontos(linhaAuxiliar, 3) = "PI" And exibePI = False Then
                     linhaAuxiliar = linhaAuxiliar + 1
                 End If
             End If
@@ -491,7 +490,7 @@ Public Module DataExtractorHorizontalPorEstaca
         End If
 
         If ultimoPCPTEncontrado = "PT" Or ultimoPCPTEncontrado = "ET" Then
-            startPC = True
+            exibePI = True
         End If
 
         ' The end row goes into the next free output row when the end lies past the last point

@@ -116,8 +116,9 @@ Public Module DataExtractorNotaDeServico
     End Function
 
     ''' <summary>
-    ''' Deletes num - 1 viewports, one per pass, entering model space and returning to paper space
-    ''' before each ActivePViewport delete. With num of 0 or 1 nothing is deleted.
+    ''' Deletes qtdeItensPaperSpace - 1 viewports, one per pass, entering model space and
+    ''' returning to paper space before each ActivePViewport delete. With qtdeItensPaperSpace of 0
+    ''' or 1 nothing is deleted.
     ''' </summary>
     Public Function excluiViewports(ByVal nome As String)
 
@@ -126,7 +127,7 @@ Public Module DataExtractorNotaDeServico
         On Error Resume Next
 
         Dim i As Integer
-        Dim num As Integer
+        Dim qtdeItensPaperSpace As Integer
 
         Dim oAcad As AutoCAD.Interop.AcadApplication
         oAcad = Autodesk.AutoCAD.ApplicationServices.Application.AcadApplication
@@ -135,9 +136,9 @@ Public Module DataExtractorNotaDeServico
         oAcad.ActiveDocument.ActiveSpace = AcActiveSpace.acPaperSpace
         oAcad.ActiveDocument.ActiveLayer.Lock = False
 
-        num = oAcad.ActiveDocument.PaperSpace.Count
+        qtdeItensPaperSpace = oAcad.ActiveDocument.PaperSpace.Count
 
-        For i = 1 To num - 1
+        For i = 1 To qtdeItensPaperSpace - 1
             oAcad.ActiveDocument.MSpace = True
             oAcad.ActiveDocument.ActiveSpace = AcActiveSpace.acPaperSpace
             oAcad.ActiveDocument.ActivePViewport.Delete()
@@ -158,8 +159,8 @@ Public Module DataExtractorNotaDeServico
         oSampleLines = oSampleLineGroups.SampleLines
 
         Dim txtEscala As String
-        Dim escala As Double
-        Dim oScale As Double
+        Dim larguraSecao As Double
+        Dim fatorEscala As Double
 
         Dim acadLayout As AutoCAD.Interop.Common.AcadLayout
         Dim elevMin As Double
@@ -206,8 +207,8 @@ Public Module DataExtractorNotaDeServico
         Dim nameLayout As String
         Dim configLayout As String
 
-        Dim plotOrigin As Object
-        Dim plotSize As Object
+        Dim margemSupDir As Object
+        Dim margemInfEsq As Object
 
         Dim left As Double
         Dim right As Double
@@ -236,9 +237,9 @@ Public Module DataExtractorNotaDeServico
         Dim curElevMin As Double
         Dim curElevMax As Double
         Dim endStationColumnPoint As Integer
-        Dim tempToggle As Integer
+        Dim iLayout As Integer
         Dim curStationLine As AutoCAD.Interop.Common.AcadLine
-        Dim makePlaceHolderRep As Boolean
+        Dim layoutExiste As Boolean
         Dim curStationCircle As AutoCAD.Interop.Common.AcadCircle
         Dim addPlaceHolderRep As Integer
 
@@ -307,23 +308,23 @@ Public Module DataExtractorNotaDeServico
 
                     ' The sum of column 194 and the negated column 195 selects the plot scale
                     ' below. For example, 30 and -25 give 55, which falls in the band for 1:500.
-                    escala = matrizPontoCota(contSecao, 194) + -1 * matrizPontoCota(contSecao, 195) 'gleEsq + gleDir
+                    larguraSecao = matrizPontoCota(contSecao, 194) + -1 * matrizPontoCota(contSecao, 195) 'gleEsq + gleDir
 
-                    makePlaceHolderRep = False
+                    layoutExiste = False
                     nameLayout = txtPrefixo & "_" & sampLine.Name
 
                     ' A layout already named txtPrefixo & "_" & name, as an earlier run made it, is
                     ' reused. Otherwise a new one is created.
-                    For tempToggle = 0 To _
+                    For iLayout = 0 To _
                             CInt(oAcadDoc.Layouts.count - 1)
-                        If (oAcadDoc.Layouts(tempToggle).Name = _
+                        If (oAcadDoc.Layouts(iLayout).Name = _
                                 nameLayout) Then
-                            makePlaceHolderRep = True
+                            layoutExiste = True
                             Exit For
                         End If
-                    Next tempToggle
+                    Next iLayout
 
-                    If (Not makePlaceHolderRep) Then
+                    If (Not layoutExiste) Then
                         acadLayout = oAcadDoc.Layouts.Add(nameLayout)
                     Else
                         acadLayout = oAcadDoc.Layouts(nameLayout)
@@ -360,12 +361,12 @@ Public Module DataExtractorNotaDeServico
                     ''''''''''''''''''
                     'Montando template'
                     ''''''''''''''''''
-                    oAcadDoc.Layouts(nameLayout).GetPaperMargins(plotSize, plotOrigin)
+                    oAcadDoc.Layouts(nameLayout).GetPaperMargins(margemInfEsq, margemSupDir)
 
-                    top = plotOrigin(1)
-                    bottom = plotOrigin(1)
-                    left = plotSize(0)
-                    right = plotOrigin(0)
+                    top = margemSupDir(1)
+                    bottom = margemSupDir(1)
+                    left = margemInfEsq(0)
+                    right = margemSupDir(0)
 
                     ' Each axis is centred with (paper - block size) / 2 and then shifted by a
                     ' margin. The results are (297 - 280) / 2 = 8.5 and (210 - 201) / 2 = 4.5
@@ -437,26 +438,27 @@ Public Module DataExtractorNotaDeServico
                     oAcadDoc.MSpace = True
 
                     viewport.Document.Activate()
-                    ' oScale is the viewport custom scale, 1000 divided by the scale denominator:
+                    ' fatorEscala is the viewport custom scale, 1000 divided by the scale
+                    ' denominator:
                     ' 1:200 gives 5, 1:500 gives 2, 1:750 gives 4/3 and 1:1000 gives 1, which also
-                    ' takes every escala above 180.
-                    If escala <= 50 Then
-                        oScale = 5
+                    ' takes every larguraSecao above 180.
+                    If larguraSecao <= 50 Then
+                        fatorEscala = 5
                         txtEscala = "1:200"
-                    ElseIf escala > 50 And escala <= 120 Then
-                        oScale = 2
+                    ElseIf larguraSecao > 50 And larguraSecao <= 120 Then
+                        fatorEscala = 2
                         txtEscala = "1:500"
-                    ElseIf escala > 120 And escala <= 180 Then
-                        oScale = 4 / 3
+                    ElseIf larguraSecao > 120 And larguraSecao <= 180 Then
+                        fatorEscala = 4 / 3
                         txtEscala = "1:750"
                     Else
-                        oScale = 1
+                        fatorEscala = 1
                         txtEscala = "1:1000"
                     End If
 
                     acadLayout.Document.Activate()
                     oAcadDoc.MSpace = True
-                    oAcadDoc.ActivePViewport.CustomScale = oScale
+                    oAcadDoc.ActivePViewport.CustomScale = fatorEscala
                     oAcadDoc.MSpace = True
                     oAcadDoc.Regen(AcRegenType.acActiveViewport)
                     oAcadDoc.MSpace = True
@@ -483,7 +485,7 @@ Public Module DataExtractorNotaDeServico
 
                     ' A zoom window changes the viewport's magnification, so the chosen scale is
                     ' set again afterwards and then locked so later zooms cannot alter it.
-                    oAcadDoc.ActivePViewport.CustomScale = oScale
+                    oAcadDoc.ActivePViewport.CustomScale = fatorEscala
                     oAcadDoc.ActivePViewport.DisplayLocked = True
 
                     Dim profLongoOrigem(2) As Double
@@ -491,7 +493,7 @@ Public Module DataExtractorNotaDeServico
                     oAcadDoc.ActiveSpace = AcActiveSpace.acPaperSpace
                     oAcadDoc.MSpace = False
 
-                    Dim tipoTabela As Long
+                    Dim numeroColunasTabela As Long
                     Dim numeroLinhasTabela As Long
                     Dim alturaTabela As Double
                     Dim larguraTabela As Double
@@ -500,7 +502,7 @@ Public Module DataExtractorNotaDeServico
                     ' is the number of upper pairs from column 198. After the first row is
                     ' deleted, three rows remain: marker number, offset and elevation.
                     numeroLinhasTabela = 4
-                    tipoTabela = matrizPontoCota(contSecao, 198)
+                    numeroColunasTabela = matrizPontoCota(contSecao, 198)
                     alturaTabela = 1
                     larguraTabela = 36
 
@@ -509,7 +511,7 @@ Public Module DataExtractorNotaDeServico
                     profLongoOrigem(2) = 0
 
                     'Desenha a legenda
-                    tabela = oAcadDoc.PaperSpace.AddTable(profLongoOrigem, numeroLinhasTabela, tipoTabela, alturaTabela, larguraTabela)
+                    tabela = oAcadDoc.PaperSpace.AddTable(profLongoOrigem, numeroLinhasTabela, numeroColunasTabela, alturaTabela, larguraTabela)
                     tabela.DeleteRows(0, 1)
                     ' Scaling by a quarter turns the column width of 36 into 9. Row heights are
                     ' set to 2.25 afterwards.
@@ -654,7 +656,7 @@ Public Module DataExtractorNotaDeServico
                     'Desenha a legenda para as linhas de offset----------------------------------------
                     numeroLinhasTabela = 4
 
-                    tipoTabela = matrizPontoCota(contSecao, 199)
+                    numeroColunasTabela = matrizPontoCota(contSecao, 199)
                     alturaTabela = 1
                     larguraTabela = 36
 
@@ -662,7 +664,7 @@ Public Module DataExtractorNotaDeServico
                     profLongoOrigem(1) = insPt(1) + 33.5
                     profLongoOrigem(2) = 0
 
-                    tabela = oAcadDoc.PaperSpace.AddTable(profLongoOrigem, numeroLinhasTabela, tipoTabela, alturaTabela, larguraTabela)
+                    tabela = oAcadDoc.PaperSpace.AddTable(profLongoOrigem, numeroLinhasTabela, numeroColunasTabela, alturaTabela, larguraTabela)
 
                     tabela.DeleteRows(0, 1)
                     tabela.ScaleEntity(profLongoOrigem, 1 / 4)
@@ -1108,24 +1110,24 @@ ProximaLinha:
                                      ByVal lastOff As Double, _
                                      ByVal lastElev As Double)
         Dim elevDif As Double
-        Dim tempString(2) As Object
+        Dim infoFinal(2) As Object
 
         'Corte ou aterro
         elevDif = lastElev - last2Elev
         If (elevDif < 0) Then
-            tempString(0) = "F" & Format(Abs(elevDif), "0.00")
+            infoFinal(0) = "F" & Format(Abs(elevDif), "0.00")
 
         Else
-            tempString(0) = "C" & Format(elevDif, "0.00")
+            infoFinal(0) = "C" & Format(elevDif, "0.00")
         End If
 
-        tempString(1) = "@" & Format(Abs(lastOff - last2Off), "0.00")
+        infoFinal(1) = "@" & Format(Abs(lastOff - last2Off), "0.00")
 
         ' Arguments go in as (last2Off, lastOff, last2Elev, lastElev), so the slope's vertical
         ' change is last2Elev - lastElev, opposite in sign to elevDif.
-        tempString(2) = GetSlopeData(last2Off, lastOff, last2Elev, lastElev)
+        infoFinal(2) = GetSlopeData(last2Off, lastOff, last2Elev, lastElev)
 
-        Return tempString
+        Return infoFinal
     End Function
 
     ''' <summary>

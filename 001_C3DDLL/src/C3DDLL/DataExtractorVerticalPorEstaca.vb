@@ -105,11 +105,11 @@ Public Module DataExtractorVerticalPorEstaca
         Dim vNextPoint As Double
         Dim vPrevPoint As Double
         Dim vPoint As Double
-        Dim xStart As Double
-        Dim xEnd As Double
+        Dim dEasting As Double
+        Dim dNorthing As Double
         Dim sNameStart As String
         Dim sNameEnd As String
-        Dim verifica As Double
+        Dim dBearing As Double
         Dim oPnt(3) As Object
         Dim oPntLast(3) As Object
 
@@ -158,12 +158,12 @@ Public Module DataExtractorVerticalPorEstaca
         linhaTodosPontos = 0
 
         'INICIO DA NOTA VERTICAL POR ESTACA
-        vPoint = Format(CDbl(oProfile.StartingStation), "#0.00")
+        vPoint = Format(oProfile.StartingStation, "#0.00")
 
         ' vPoint is the start station rounded to two decimals through text, so 12.347 becomes
         ' 12.35. Start station and elevation are stored only when the call returns 0, and they are
         ' kept as strings.
-        If oProfile.Alignment.PointLocationEx(vPoint, 0.0, 0.0, xStart, xEnd, verifica) = 0 Then
+        If oProfile.Alignment.PointLocationEx(vPoint, 0.0, 0.0, dEasting, dNorthing, dBearing) = AeccAlignmentReturnValue.aeccAlignPointLoc_Ok Then
 
             inicioAlinhamentoEstaca = oProfile.StartingStation
             inicioAlinhamentoElevacao = oProfile.ElevationAt(vPoint)
@@ -171,13 +171,13 @@ Public Module DataExtractorVerticalPorEstaca
         End If
 
         'FIM DA NOTA VERTICAL POR ESTACA
-        vPoint = Format(CDbl(oProfile.EndingStation), "#0.00")
+        vPoint = Format(oProfile.EndingStation, "#0.00")
 
         sNameEnd = vPoint
 
         ' End station and elevation are stored only when the call returns 0, and they are kept as
         ' strings.
-        If oProfile.Alignment.PointLocationEx(oProfile.EndingStation(), 0.0, 0.0, xStart, xEnd, verifica) = 0 Then
+        If oProfile.Alignment.PointLocationEx(oProfile.EndingStation(), 0.0, 0.0, dEasting, dNorthing, dBearing) = AeccAlignmentReturnValue.aeccAlignPointLoc_Ok Then
 
             fimAlinhamentoEstaca = oProfile.EndingStation
             fimAlinhamentoElevacao = oProfile.ElevationAt(oProfile.EndingStation)
@@ -299,17 +299,16 @@ Public Module DataExtractorVerticalPorEstaca
             ' and end stations and within the chosen range are kept.
             If (oObj.Station >= oProfile.StartingStation) And (oObj.Station <= oProfile.EndingStation()) And oObj.Station >= stationStart And oObj.Station <= stationEnd Then
 
-                ' Each recognised geometry type adds one row with station, elevation and the label
-                ' named in its trailing comment. The counters track how many of each open and
-                ' close inside the range.
-                If oObj.GeometryPointType = 262 Then 'PCC
+                ' Each recognised geometry type adds one row with station, elevation and its label.
+                ' The counters track how many of each open and close inside the range.
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePCC Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
                     matrizTodosPontos(linhaTodosPontos, 2) = "PCC"
                     linhaTodosPontos = linhaTodosPontos + 1
                 End If
-                If oObj.GeometryPointType = 263 Then 'PCR
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePCR Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
@@ -317,7 +316,7 @@ Public Module DataExtractorVerticalPorEstaca
                     linhaTodosPontos = linhaTodosPontos + 1
                 End If
 
-                If oObj.GeometryPointType = 261 Then 'PT
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePT Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
@@ -346,7 +345,7 @@ Public Module DataExtractorVerticalPorEstaca
                 End If
 
 
-                If oObj.GeometryPointType = 260 Then 'PC
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypePC Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
@@ -355,7 +354,7 @@ Public Module DataExtractorVerticalPorEstaca
 
                     controlePC = controlePC + 1
                 End If
-                If oObj.GeometryPointType = 264 Then 'TE
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeTE Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
@@ -363,7 +362,7 @@ Public Module DataExtractorVerticalPorEstaca
                     linhaTodosPontos = linhaTodosPontos + 1
                     controleTE = controleTE + 1
                 End If
-                If oObj.GeometryPointType = 265 Then 'ET
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeET Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
@@ -371,7 +370,7 @@ Public Module DataExtractorVerticalPorEstaca
                     linhaTodosPontos = linhaTodosPontos + 1
                     controleET = controleET + 1
                 End If
-                If oObj.GeometryPointType = 272 Then 'CE
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeCE Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
@@ -379,7 +378,7 @@ Public Module DataExtractorVerticalPorEstaca
                     linhaTodosPontos = linhaTodosPontos + 1
                     controleCE = controleCE + 1
                 End If
-                If oObj.GeometryPointType = 273 Then 'EC
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeEC Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
@@ -387,7 +386,7 @@ Public Module DataExtractorVerticalPorEstaca
                     linhaTodosPontos = linhaTodosPontos + 1
                     controleEC = controleEC + 1
                 End If
-                If oObj.GeometryPointType = 277 Then 'PI
+                If oObj.GeometryPointType = AeccGeometryPointType.aeccGeometryPointTypeIP Then
 
                     matrizTodosPontos(linhaTodosPontos, 0) = oObj.Station
                     matrizTodosPontos(linhaTodosPontos, 1) = oProfile.ElevationAt(oObj.Station)
@@ -432,7 +431,7 @@ Public Module DataExtractorVerticalPorEstaca
         Dim j As Integer
         Dim sta1 As String
         Dim ele1 As String
-        Dim dir1 As String
+        Dim tipo1 As String
         Dim x1 As String
         Dim y1 As String
         Dim idPt1 As String
@@ -453,7 +452,7 @@ Public Module DataExtractorVerticalPorEstaca
                     ' become text. Later code converts them again with CDbl or Val.
                     sta1 = CType(matrizTodosPontos(j, 0), String)
                     ele1 = CType(matrizTodosPontos(j, 1), String)
-                    dir1 = CType(matrizTodosPontos(j, 2), String)
+                    tipo1 = CType(matrizTodosPontos(j, 2), String)
                     x1 = CType(matrizTodosPontos(j, 7), String)
                     y1 = CType(matrizTodosPontos(j, 8), String)
                     idPt1 = CType(matrizTodosPontos(j, 9), String)
@@ -468,7 +467,7 @@ Public Module DataExtractorVerticalPorEstaca
 
                     matrizTodosPontos(j + 1, 0) = sta1
                     matrizTodosPontos(j + 1, 1) = ele1
-                    matrizTodosPontos(j + 1, 2) = dir1
+                    matrizTodosPontos(j + 1, 2) = tipo1
                     matrizTodosPontos(j + 1, 7) = x1
                     matrizTodosPontos(j + 1, 8) = y1
                     matrizTodosPontos(j + 1, 9) = idPt1
@@ -522,7 +521,7 @@ Public Module DataExtractorVerticalPorEstaca
         If Convert.ToDouble(inicioAlinhamentoEstaca) < CDbl(matrizTodosPontos(0, 0)) Then
             If (CDbl(inicioAlinhamentoEstaca) >= stationStart And CDbl(inicioAlinhamentoEstaca) <= stationEnd) Then
                 matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet + inicioAlinhamentoInsere
-                matrizDadosFinais(0, 1) = CDbl(Convert.ToDouble(inicioAlinhamentoElevacao))
+                matrizDadosFinais(0, 1) = Convert.ToDouble(inicioAlinhamentoElevacao)
                 linhaDadosFinais = linhaDadosFinais + 1
             End If
         End If
@@ -633,7 +632,7 @@ Public Module DataExtractorVerticalPorEstaca
         If Convert.ToDouble(inicioAlinhamentoEstaca) < CDbl(matrizTodosPontos(0, 0)) Then
             If (CDbl(inicioAlinhamentoEstaca) >= stationStart And CDbl(inicioAlinhamentoEstaca) <= stationEnd) Then
                 matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet
-                matrizDadosFinais(0, 1) = CDbl(Convert.ToDouble(inicioAlinhamentoElevacao))
+                matrizDadosFinais(0, 1) = Convert.ToDouble(inicioAlinhamentoElevacao)
                 linhaDadosFinais = linhaDadosFinais + 1
             End If
         End If

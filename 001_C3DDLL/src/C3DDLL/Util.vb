@@ -57,9 +57,7 @@ Namespace C3DDLL
             Dim parte1 As String
             'decimal estaca
             Dim parte2 As String
-            Dim valor = formataValor
-
-            Dim auxValor As String = CStr(valor)
+            Dim auxValor As String = CStr(formataValor)
             Dim tam As Integer = Len(auxValor)
             Dim i As Integer
             Dim leter As String
@@ -117,10 +115,7 @@ Namespace C3DDLL
 
 
             'formata a string de exibicao para o usuario
-            Dim altern As String
-            altern = parte1 + "+" + parte2
-
-            Return altern
+            Return parte1 + "+" + parte2
 
         End Function
 
@@ -137,9 +132,7 @@ Namespace C3DDLL
             Dim parte1 As String
             'decimal estaca
             Dim parte2 As String
-            Dim valor = formataValor
-
-            Dim auxValor As String = CStr(valor)
+            Dim auxValor As String = CStr(formataValor)
             Dim tam As Integer = Len(auxValor)
             Dim i As Integer
             Dim leter As String
@@ -176,10 +169,10 @@ Namespace C3DDLL
             parte22 = formataValor - CDbl(parte1) * indexIncrement
 
             If formataValor - CDbl(parte1) * indexIncrement <> 0 Then
-                parte2 = Format(CDbl(formataValor - Val(parte1) * indexIncrement), "#0.000")
+                parte2 = Format(formataValor - Val(parte1) * indexIncrement, "#0.000")
             Else
                 If parte22 < 1 Then
-                    parte2 = Format(CDbl(parte22), "#0.000")
+                    parte2 = Format(parte22, "#0.000")
                 Else
                     parte2 = "0.000"
                 End If
@@ -189,10 +182,7 @@ Namespace C3DDLL
 
 
             'formata a string de exibicao para o usuario
-            Dim altern As String
-            altern = parte1 + "+" + parte2
-
-            Return altern
+            Return parte1 + "+" + parte2
 
         End Function
 
@@ -209,9 +199,7 @@ Namespace C3DDLL
             Dim parte1 As String
             'decimal estaca
             Dim parte2 As String
-            Dim valor = formataValor
-
-            Dim auxValor As String = CStr(valor)
+            Dim auxValor As String = CStr(formataValor)
             Dim tam As Integer = Len(auxValor)
             Dim i As Integer
             Dim leter As String
@@ -262,10 +250,7 @@ Namespace C3DDLL
 
 
             'formata a string de exibicao para o usuario
-            Dim altern As String
-            altern = parte1 + "+" + parte2
-
-            Return altern
+            Return parte1 + "+" + parte2
 
         End Function
 
@@ -281,9 +266,7 @@ Namespace C3DDLL
             Dim parte1 As String
             'decimal estaca
             Dim parte2 As String
-            Dim valor = formataValor
-
-            Dim auxValor As String = CStr(valor)
+            Dim auxValor As String = CStr(formataValor)
             Dim tam As Integer = Len(auxValor)
             Dim i As Integer
             Dim leter As String
@@ -320,10 +303,10 @@ Namespace C3DDLL
             parte22 = formataValor - CDbl(parte1) * indexIncrement
 
             If formataValor - CDbl(parte1) * indexIncrement <> 0 Then
-                parte2 = Format(CDbl(formataValor - Val(parte1) * indexIncrement), "#0.000")
+                parte2 = Format(formataValor - Val(parte1) * indexIncrement, "#0.000")
             Else
                 If parte22 < 1 Then
-                    parte2 = Format(CDbl(parte22), "#0.000")
+                    parte2 = Format(parte22, "#0.000")
                 Else
                     parte2 = "0.000"
                 End If
@@ -333,10 +316,7 @@ Namespace C3DDLL
 
 
             'formata a string de exibicao para o usuario
-            Dim altern As String
-            altern = parte1 + "+" + parte2
-
-            Return altern
+            Return parte1 + "+" + parte2
 
         End Function
 
