@@ -812,20 +812,20 @@ Namespace C3DDLL
             ' the CE point and 8 the end point, with 9-12 the start, EC, CE and end stations.
             cont = 1
             linha = 0
-            ' dIniY and dIniZ start unequal, so the INÍCIO branch is taken unless the first row
+            ' estacaLinha and estacaArco start unequal, so the INÍCIO branch is taken unless the first row
             ' starts at the alignment start and its arc starts there too, compared at five
             ' decimals.
-            Dim dIniY, dIniZ As Double
-            dIniY = 1.0
-            dIniZ = 2.0
+            Dim estacaLinha, estacaArco As Double
+            estacaLinha = 1.0
+            estacaArco = 2.0
             'Início da matrizes dados finais
             If Not matrizTodasEstruturas(0, 0) Is Nothing And matrizTodasEstruturas(0, 0) = inicioAlinhamentoEstaca Then
-                dIniY = FormatNumber(matrizTodasEstruturas(0, 0), 5)
-                dIniZ = FormatNumber(matrizTodasEstruturas(0, 17), 5)
+                estacaLinha = FormatNumber(matrizTodasEstruturas(0, 0), 5)
+                estacaArco = FormatNumber(matrizTodasEstruturas(0, 17), 5)
                 dadosfinais(0, 3) = ""
             End If
 
-            If Not dIniY = dIniZ Then
+            If Not estacaLinha = estacaArco Then
 INICIO:
                 dadosfinais(0, 0) = "INÍCIO"
                 dadosfinaisRowSpan(0, 0) = 2
@@ -937,7 +937,7 @@ INICIO:
                 linha = 2
             Else
                 ' Jumps into the INICIO block, so the header is written on both paths. The
-                ' condition above only decides what dIniY and dIniZ held.
+                ' condition above only decides what estacaLinha and estacaArco held.
                 GoTo INICIO
             End If
             ' Each pass writes one item over two lines. f picks the PI columns, while i, j and
@@ -1061,18 +1061,18 @@ INICIO:
             Next
 
             'Fim da matriz dados finais
-            dIniY = 0
-            ' dIniY and dIniZ now hold the last row's end station and arc end at six decimals,
+            estacaLinha = 0
+            ' estacaLinha and estacaArco now hold the last row's end station and arc end at six decimals,
             ' with 0 meaning either is missing. A real station of exactly 0 would be read as
             ' missing.
-            dIniZ = 0
+            estacaArco = 0
             If Not matrizTodasEstruturas(linhaFinal - 1, 3) Is Nothing And Not matrizTodasEstruturas(linhaFinal - 1, 18) Is Nothing Then
-                dIniY = FormatNumber(CDbl(matrizTodasEstruturas(linhaFinal - 1, 3)), 6)
-                dIniZ = FormatNumber(CDbl(matrizTodasEstruturas(linhaFinal - 1, 18)), 6)
+                estacaLinha = FormatNumber(CDbl(matrizTodasEstruturas(linhaFinal - 1, 3)), 6)
+                estacaArco = FormatNumber(CDbl(matrizTodasEstruturas(linhaFinal - 1, 18)), 6)
             End If
             ' The last row ends away from its arc end, so that item is relabelled FIM. Its
             ' end-station cell, when it spans two lines, shows the alignment end.
-            If Not dIniY = dIniZ And Not dIniY = 0 And Not dIniZ = 0 Then
+            If Not estacaLinha = estacaArco And Not estacaLinha = 0 And Not estacaArco = 0 Then
                 dadosfinais(linha - 2, 0) = "FIM"
                 dadosfinaisRowSpan(linha - 2, 0) = 2
                 dadosfinais(linha - 1, 3) = ""
@@ -1084,8 +1084,8 @@ INICIO:
             ' Otherwise a separate FIM item is written at the last point stored in ptsC3D2. When
             ' both values are 0, linha drops by 2 and the FIM item overwrites the last item
             ' instead of adding one.
-            If (dIniY = dIniZ And Not dIniY = 0 And Not dIniZ = 0) Or (dIniY = dIniZ And dIniY = 0 And dIniZ = 0) Then
-                If dIniY = dIniZ And dIniY = 0 And dIniZ = 0 Then
+            If (estacaLinha = estacaArco And Not estacaLinha = 0 And Not estacaArco = 0) Or (estacaLinha = estacaArco And estacaLinha = 0 And estacaArco = 0) Then
+                If estacaLinha = estacaArco And estacaLinha = 0 And estacaArco = 0 Then
                     linha = linha - 2
                 Else
                     dadosfinais(linha, 3) = ""

@@ -223,8 +223,7 @@ Public Module DataExtractorNotaDeServico
         Dim oDoc As Autodesk.AECC.Interop.UiLand.AeccDocument
 
         Dim sectionData As Object
-        Dim station As Object
-        Dim techneString As Object
+        Dim cantoMax As Object
         Dim insertionPoint As Object
         Dim vIntroPoint As Object
         Dim curStationBox As Object
@@ -781,14 +780,14 @@ Public Module DataExtractorNotaDeServico
                         curElevMin = oSampleLines.Item(number).SectionViews.Item(0).ElevationMin
                         curElevMax = oSampleLines.Item(number).SectionViews.Item(0).ElevationMax
 
-                        sampLine.SectionViews.Item(0).GetBoundingBox(sectionData, station)
+                        sampLine.SectionViews.Item(0).GetBoundingBox(sectionData, cantoMax)
                         sampLine.SectionViews.Item(0).GetBoundingBox(vIntroPoint, insertionPoint)
 
                         sectionData(0) = matrizPontoCota(contSecao, 190)
                         sectionData(1) = matrizPontoCota(contSecao, 191)
 
-                        station(0) = matrizPontoCota(contSecao, 192)
-                        station(1) = matrizPontoCota(contSecao, 193)
+                        cantoMax(0) = matrizPontoCota(contSecao, 192)
+                        cantoMax(1) = matrizPontoCota(contSecao, 193)
 
                         ' Upper markers sit at X = column 190 - column 204 + offset and Y = column
                         ' 191 + (elevation - section view ElevationMin).
@@ -870,10 +869,9 @@ Public Module DataExtractorNotaDeServico
                         curElev = Nothing
                         endStationColumnPoint = 0
                         sectionData = Nothing
-                        station = Nothing
+                        cantoMax = Nothing
                         curStationBox = Nothing
                         endStationBox = Nothing
-                        techneString = Nothing
 
                         If (chave1 = False And chave2 = False And chave3 = False And chave4 = False) Then
                             chave1 = True
@@ -902,13 +900,13 @@ Public Module DataExtractorNotaDeServico
                         curElevMin = oSampleLines.Item(number).SectionViews.Item(0).ElevationMin
                         curElevMax = oSampleLines.Item(number).SectionViews.Item(0).ElevationMax
 
-                        sampLine.SectionViews.Item(0).GetBoundingBox(sectionData, station)
+                        sampLine.SectionViews.Item(0).GetBoundingBox(sectionData, cantoMax)
 
                         sectionData(0) = matrizPontoCota(contSecao, 190)
                         sectionData(1) = matrizPontoCota(contSecao, 191)
 
-                        station(0) = matrizPontoCota(contSecao, 192)
-                        station(1) = matrizPontoCota(contSecao, 193)
+                        cantoMax(0) = matrizPontoCota(contSecao, 192)
+                        cantoMax(1) = matrizPontoCota(contSecao, 193)
 
                         ' Lower markers take their X base from column 192 - column 203 instead of
                         ' column 190 - column 204. The Y rule is the same as for the upper
@@ -987,7 +985,7 @@ ProximaLinha:
     ''' the axis and those on or right of it, each side ordered outward from the axis, each point an
     ''' array indexed by
     ''' nCodeIndex, nOffsetIndex, nElevIndex and nSlopeIndex (slope from the point before it on its
-    ''' side, "" for the first); and by nLeftEndIndex and nRightEndIndex, the GetEndColumInfo of that
+    ''' side, "" for the first); and by nLeftEndIndex and nRightEndIndex, the GetEndColumnInfo of that
     ''' side's two outermost points (Nothing with fewer than two).
     ''' </summary>
     Public Sub ExtractDataNSCanal(ByVal oCorridor As AeccCorridor, ByVal oBaseline As AeccBaseline, ByVal oSampleLineGroup As AeccSampleLineGroup, ByVal stationStart As Double, ByVal stationEnd As Double, ByVal sCodeName As String)
@@ -1019,7 +1017,7 @@ ProximaLinha:
                     Next
                     lados(lado) = lista.ToArray()
                     If lista.Count >= 2 Then
-                        lados(lado + 2) = GetEndColumInfo(lista(lista.Count - 2)(nOffsetIndex), lista(lista.Count - 2)(nElevIndex), lista(lista.Count - 1)(nOffsetIndex), lista(lista.Count - 1)(nElevIndex))
+                        lados(lado + 2) = GetEndColumnInfo(lista(lista.Count - 2)(nOffsetIndex), lista(lista.Count - 2)(nElevIndex), lista(lista.Count - 1)(nOffsetIndex), lista(lista.Count - 1)(nElevIndex))
                     End If
                 Next
 
@@ -1105,7 +1103,7 @@ ProximaLinha:
 
     End Function
 
-    Private Function GetEndColumInfo(ByVal last2Off As Double, _
+    Private Function GetEndColumnInfo(ByVal last2Off As Double, _
                                      ByVal last2Elev As Double, _
                                      ByVal lastOff As Double, _
                                      ByVal lastElev As Double)

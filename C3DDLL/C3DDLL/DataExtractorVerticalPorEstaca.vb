@@ -489,8 +489,8 @@ Public Module DataExtractorVerticalPorEstaca
         Dim k As Integer
         Dim z As Integer
         Dim linhaMatrizFinal As Integer
-        Dim datasheet As String
-        Dim verifica As Boolean
+        Dim rotuloExtremo As String
+        Dim exibePI As Boolean
         Dim rodou As Integer
 
         linhaMatrizFinal = 0
@@ -507,20 +507,20 @@ Public Module DataExtractorVerticalPorEstaca
         ' start row takes the opening label. Later checks win, so CE beats TE, which beats PC. A
         ' curve open at the start that balanced the counts labels it through
         ' inicioAlinhamentoInsere. If none apply, the start row ends with just a space.
-        If controlePC < controlePT Then datasheet = "PC"
-        If controleTE < controleET Then datasheet = "TE"
-        If controleCE < controleEC Then datasheet = "CE"
+        If controlePC < controlePT Then rotuloExtremo = "PC"
+        If controleTE < controleET Then rotuloExtremo = "TE"
+        If controleCE < controleEC Then rotuloExtremo = "CE"
 
-        verifica = True
-        ' verifica False means the walk starts inside a curve or spiral. While it is False, PI
+        exibePI = True
+        ' exibePI False means the walk starts inside a curve or spiral. While it is False, PI
         ' rows are skipped, so a PI is listed only on a tangent.
-        If datasheet = "PC" Or datasheet = "TE" Or inicioAlinhamentoInsere = "PC" Or inicioAlinhamentoInsere = "TE" Then verifica = False
+        If rotuloExtremo = "PC" Or rotuloExtremo = "TE" Or inicioAlinhamentoInsere = "PC" Or inicioAlinhamentoInsere = "TE" Then exibePI = False
 
         ' The start row is added only when the start station precedes the first sorted point.
         ' stationStart and stationEnd filter it, as they filter every point.
         If Convert.ToDouble(inicioAlinhamentoEstaca) < CDbl(matrizTodosPontos(0, 0)) Then
             If (CDbl(inicioAlinhamentoEstaca) >= stationStart And CDbl(inicioAlinhamentoEstaca) <= stationEnd) Then
-                matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet + inicioAlinhamentoInsere
+                matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + rotuloExtremo + inicioAlinhamentoInsere
                 matrizDadosFinais(0, 1) = Convert.ToDouble(inicioAlinhamentoElevacao)
                 linhaDadosFinais = linhaDadosFinais + 1
             End If
@@ -539,16 +539,16 @@ Public Module DataExtractorVerticalPorEstaca
         ' A skipped PI advances only z, so output rows can be fewer than source rows.
         For k = linhaDadosFinais To linhaTodosPontos
 
-            ' PC and TE open an element and PT and ET close it. CE and EC never change verifica.
+            ' PC and TE open an element and PT and ET close it. CE and EC never change exibePI.
             If matrizTodosPontos(z, 2) = "PC" Or matrizTodosPontos(z, 2) = "TE" Then
-                verifica = False
+                exibePI = False
             ElseIf matrizTodosPontos(z, 2) = "PT" Or matrizTodosPontos(z, 2) = "ET" Then
-                verifica = True
+                exibePI = True
 
             End If
 
 
-            If matrizTodosPontos(z, 2) = "PI" And verifica = True Then 'Reto
+            If matrizTodosPontos(z, 2) = "PI" And exibePI = True Then 'Reto
                 matrizDadosFinais(rodou, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(matrizTodosPontos(z, 0))).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " & matrizTodosPontos(z, 2).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara)
 
                 matrizDadosFinais(rodou, 1) = CDbl(matrizTodosPontos(z, 1))
@@ -569,26 +569,26 @@ Public Module DataExtractorVerticalPorEstaca
                 z = z + 1
                 rodou = rodou + 1
 
-            ElseIf matrizTodosPontos(z, 2) = "PI" And verifica = False Then
+            ElseIf matrizTodosPontos(z, 2) = "PI" And exibePI = False Then
                 z = z + 1
 
             End If
 
         Next
 
-        datasheet = ""
+        rotuloExtremo = ""
         ' An element that opened but did not close within range gives the end row its closing
         ' label. The same precedence applies as at the start: EC beats ET, which beats PT.
-        If controlePC > controlePT Then datasheet = "PT"
-        If controleTE > controleET Then datasheet = "ET"
-        If controleCE > controleEC Then datasheet = "EC"
+        If controlePC > controlePT Then rotuloExtremo = "PT"
+        If controleTE > controleET Then rotuloExtremo = "ET"
+        If controleCE > controleEC Then rotuloExtremo = "EC"
 
         'ULTIMO PONTO
         If CDbl(fimAlinhamentoEstaca) > CDbl(matrizTodosPontos(z - 1, 0)) And CDbl(fimAlinhamentoEstaca) <= stationEnd Then
             ' The end row is formatted with GetStationStringWithEquations, unlike the other rows,
             ' and is added only when the end station lies in the range and beyond the last point
             ' listed.
-            matrizDadosFinais(rodou, 0) = oProfile.Alignment.GetStationStringWithEquations(Val(fimAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet
+            matrizDadosFinais(rodou, 0) = oProfile.Alignment.GetStationStringWithEquations(Val(fimAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + rotuloExtremo
             matrizDadosFinais(rodou, 1) = CDbl(fimAlinhamentoElevacao)
             rodou = rodou + 1
         End If
@@ -607,8 +607,8 @@ Public Module DataExtractorVerticalPorEstaca
         Dim k As Integer
         Dim z As Integer
         Dim linhaMatrizFinal As Integer
-        Dim datasheet As String
-        Dim verifica As Boolean
+        Dim rotuloExtremo As String
+        Dim exibePI As Boolean
         Dim rodou As Integer
 
         linhaMatrizFinal = 0
@@ -621,17 +621,17 @@ Public Module DataExtractorVerticalPorEstaca
         k = 0
         z = 0
 
-        If controlePC < controlePT Then datasheet = "PC"
-        If controleTE < controleET Then datasheet = "TE"
-        If controleCE < controleEC Then datasheet = "CE"
+        If controlePC < controlePT Then rotuloExtremo = "PC"
+        If controleTE < controleET Then rotuloExtremo = "TE"
+        If controleCE < controleEC Then rotuloExtremo = "CE"
 
-        verifica = True
-        If datasheet = "PC" Or datasheet = "TE" Or inicioAlinhamentoInsere = "PC" Or inicioAlinhamentoInsere = "TE" Then verifica = False
+        exibePI = True
+        If rotuloExtremo = "PC" Or rotuloExtremo = "TE" Or inicioAlinhamentoInsere = "PC" Or inicioAlinhamentoInsere = "TE" Then exibePI = False
 
         'estaca inicial
         If Convert.ToDouble(inicioAlinhamentoEstaca) < CDbl(matrizTodosPontos(0, 0)) Then
             If (CDbl(inicioAlinhamentoEstaca) >= stationStart And CDbl(inicioAlinhamentoEstaca) <= stationEnd) Then
-                matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet
+                matrizDadosFinais(0, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(inicioAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + rotuloExtremo
                 matrizDadosFinais(0, 1) = Convert.ToDouble(inicioAlinhamentoElevacao)
                 linhaDadosFinais = linhaDadosFinais + 1
             End If
@@ -649,14 +649,14 @@ Public Module DataExtractorVerticalPorEstaca
         For k = linhaDadosFinais To linhaTodosPontos
 
             If matrizTodosPontos(z, 2) = "PC" Or matrizTodosPontos(z, 2) = "TE" Then
-                verifica = False
+                exibePI = False
             ElseIf matrizTodosPontos(z, 2) = "PT" Or matrizTodosPontos(z, 2) = "ET" Then
-                verifica = True
+                exibePI = True
 
             End If
 
 
-            If matrizTodosPontos(z, 2) = "PI" And verifica = True Then 'Reto
+            If matrizTodosPontos(z, 2) = "PI" And exibePI = True Then 'Reto
                 matrizDadosFinais(rodou, 0) = Util.formataEstacaExibeVerticalPorEstaca(oProfile.Alignment, Val(matrizTodosPontos(z, 0))).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " & matrizTodosPontos(z, 2).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara)
 
                 matrizDadosFinais(rodou, 1) = CDbl(matrizTodosPontos(z, 1))
@@ -677,21 +677,21 @@ Public Module DataExtractorVerticalPorEstaca
                 z = z + 1
                 rodou = rodou + 1
 
-            ElseIf matrizTodosPontos(z, 2) = "PI" And verifica = False Then
+            ElseIf matrizTodosPontos(z, 2) = "PI" And exibePI = False Then
                 z = z + 1
 
             End If
 
         Next
 
-        datasheet = ""
-        If controlePC > controlePT Then datasheet = "PT"
-        If controleTE > controleET Then datasheet = "ET"
-        If controleCE > controleEC Then datasheet = "EC"
+        rotuloExtremo = ""
+        If controlePC > controlePT Then rotuloExtremo = "PT"
+        If controleTE > controleET Then rotuloExtremo = "ET"
+        If controleCE > controleEC Then rotuloExtremo = "EC"
 
         'ULTIMO PONTO
         If fimAlinhamentoEstaca > matrizTodosPontos(rodou, 0) Then
-            matrizDadosFinais(rodou, 0) = oProfile.Alignment.GetStationStringWithEquations(Val(fimAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + datasheet
+            matrizDadosFinais(rodou, 0) = oProfile.Alignment.GetStationStringWithEquations(Val(fimAlinhamentoEstaca)).Replace(DLLC3DDLLCommands.rplDe, DLLC3DDLLCommands.rplPara) + " " + rotuloExtremo
             matrizDadosFinais(rodou, 1) = CDbl(fimAlinhamentoElevacao)
             rodou = rodou + 1
         End If

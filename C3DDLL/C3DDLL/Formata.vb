@@ -36,8 +36,8 @@ Public Module Formata
     End Function
 
     ''' <summary>
-    ''' dDirection in radians clockwise from north (an azimuth, as Civil 3D's directions and the
-    ''' stand-in's alignments give them). Written as a bearing (N 45°00'00" E), a north azimuth or
+    ''' dDirection in radians clockwise from north (an azimuth, as Civil 3D's directions give
+    ''' them). Written as a bearing (N 45°00'00" E), a north azimuth or
     ''' a south azimuth (clockwise from south). The sign setting does not apply (directions are
     ''' never negative), nor does the bearing quadrant, which only matters to labels.
     ''' </summary>

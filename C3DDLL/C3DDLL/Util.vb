@@ -461,15 +461,14 @@ Namespace C3DDLL
         ''' </summary>
         Public Function getDiretorio(ByVal nomeDiretorio As String)
             Dim diretorios() As String
-            Dim servirGetNomeDiretorio As String = ""
+            Dim diretorio As String = ""
             diretorios = nomeDiretorio.Split("\")
 
             Dim i As Integer
             For i = 0 To diretorios.Length - 2
-                servirGetNomeDiretorio = servirGetNomeDiretorio & diretorios.GetValue(i) & "\"
+                diretorio = diretorio & diretorios.GetValue(i) & "\"
             Next
-            ' Substring(0, Length) returns the whole string unchanged.
-            Return servirGetNomeDiretorio.Substring(0, servirGetNomeDiretorio.Length)
+            Return diretorio
         End Function
 
     End Module
