@@ -206,7 +206,7 @@ Module Util
 
         If (formataValor - (ParteEsquerda * indexIncrement) <> 0) Then
 
-            ParteDireita = Format(System.Convert.ToDouble(formataValor - (Val(ParteEsquerda) * indexIncrement)), "#0.000")
+            ParteDireita = Format(formataValor - (Val(ParteEsquerda) * indexIncrement), "#0.000")
 
         Else
 
@@ -216,7 +216,7 @@ Module Util
             'memoria robusta de trabalho necessaria para o AutoCad.
 
             If parteFinalDecimal < 1 Then
-                ParteDireita = Format(System.Convert.ToDouble(parteFinalDecimal), "#0.000")
+                ParteDireita = Format(parteFinalDecimal, "#0.000")
             Else
                 ParteDireita = "0.000"
             End If
@@ -392,7 +392,7 @@ Module Util
 
         If (formataValor - (ParteEsquerda * indexIncrement) <> 0) Then
 
-            ParteDireita = Format(System.Convert.ToDouble(formataValor - (Val(ParteEsquerda) * indexIncrement)), "#0.000")
+            ParteDireita = Format(formataValor - (Val(ParteEsquerda) * indexIncrement), "#0.000")
 
         Else
 
@@ -402,7 +402,7 @@ Module Util
             'memoria robusta de trabalho necessaria para o AutoCad.
 
             If parteFinalDecimal < 1 Then
-                ParteDireita = Format(System.Convert.ToDouble(parteFinalDecimal), "#0.000")
+                ParteDireita = Format(parteFinalDecimal, "#0.000")
             Else
                 ParteDireita = "0.000"
             End If
@@ -432,11 +432,9 @@ Module Util
         Dim contador As Integer
         Dim stringRetorno As String
         Dim tamanho As Integer
-        Dim valorStringando As String
 
         stringRetorno = ""
-        valorStringando = parte1
-        tamanho = Len(valorStringando)
+        tamanho = Len(parte1)
         resultadoLogico = False
 
         For contador = 0 To (tamanho - 1)
@@ -481,7 +479,7 @@ Module Util
         inteiroIncrement = Len(indexIncrement)
 
         tamanhoParte2 = Len(parte2)
-        existePonto = 0
+        existePonto = False
 
         For contador = 0 To (tamanhoParte2 - 1)
             ' The count stops at DLLC3DDLLCommands.Ponto, which has to match the decimal separator
@@ -602,7 +600,7 @@ Module Util
 
         Next
 
-        Return retorno.Substring(0, retorno.Length)
+        Return retorno
 
     End Function
 
