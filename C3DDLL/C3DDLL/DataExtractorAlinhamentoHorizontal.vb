@@ -812,9 +812,9 @@ Namespace C3DDLL
             ' the CE point and 8 the end point, with 9-12 the start, EC, CE and end stations.
             cont = 1
             linha = 0
-            ' estacaLinha and estacaArco start unequal, so the INÍCIO branch is taken unless the first row
-            ' starts at the alignment start and its arc starts there too, compared at five
-            ' decimals.
+            ' estacaLinha and estacaArco start unequal, so the INÍCIO branch is taken unless the
+            ' first row starts at the alignment start and its arc starts there too, compared at
+            ' five decimals.
             Dim estacaLinha, estacaArco As Double
             estacaLinha = 1.0
             estacaArco = 2.0
@@ -1062,9 +1062,9 @@ INICIO:
 
             'Fim da matriz dados finais
             estacaLinha = 0
-            ' estacaLinha and estacaArco now hold the last row's end station and arc end at six decimals,
-            ' with 0 meaning either is missing. A real station of exactly 0 would be read as
-            ' missing.
+            ' estacaLinha and estacaArco now hold the last row's end station and arc end at six
+            ' decimals, with 0 meaning either is missing. A real station of exactly 0 would be read
+            ' as missing.
             estacaArco = 0
             If Not matrizTodasEstruturas(linhaFinal - 1, 3) Is Nothing And Not matrizTodasEstruturas(linhaFinal - 1, 18) Is Nothing Then
                 estacaLinha = FormatNumber(CDbl(matrizTodasEstruturas(linhaFinal - 1, 3)), 6)

@@ -438,9 +438,8 @@ Public Module DataExtractorNotaDeServico
 
                     viewport.Document.Activate()
                     ' fatorEscala is the viewport custom scale, 1000 divided by the scale
-                    ' denominator:
-                    ' 1:200 gives 5, 1:500 gives 2, 1:750 gives 4/3 and 1:1000 gives 1, which also
-                    ' takes every larguraSecao above 180.
+                    ' denominator: 1:200 gives 5, 1:500 gives 2, 1:750 gives 4/3 and 1:1000 gives 1,
+                    ' which also takes every larguraSecao above 180.
                     If larguraSecao <= 50 Then
                         fatorEscala = 5
                         txtEscala = "1:200"
